@@ -1,0 +1,249 @@
+Imports RenleTro.CabineTRACK.CWS.Comm
+Imports RenleTro.Logger
+Imports RenleTro.RFID.ThingMagic
+Imports RenleTro.Windows.Forms
+Imports RenleTro.Web
+Imports RenleTro.CabineTRACK.AWC
+
+Partial Public Class frmMain
+    Inherits System.Windows.Forms.Form
+
+#Region "Member variables"
+    ' Validators
+
+#End Region
+
+    Private Sub RefreshTagReading()
+
+        Dim serialLabel As Label = Nothing
+        Dim modelLabel As Label = Nothing
+        Dim versionLabel As Label = Nothing
+        Dim writeEPC As Button = Nothing
+
+        ' Only LoggedIn binds the device labels and write button; any mode other than LoggedOut
+        ' and LoggedIn leaves the form untouched.
+        Select Case _runMode
+            Case RunModes.LoggedOut
+
+            Case RunModes.LoggedIn
+
+                serialLabel = deviceSerial
+                modelLabel = deviceModel
+                versionLabel = deviceVersion
+                writeEPC = actionWriteEPC
+
+            Case Else
+                Return
+        End Select
+
+        ' The write button stays disabled unless a selected tag was found and its EPC reached the
+        ' serial label without an exception.
+        Dim writeEPCEnabled As Boolean = False
+        Try
+            Dim tag As IAWCTag = _tagManager.GetSelectedTag
+
+            If Not tag Is Nothing Then
+                Dim newEPC As String = tag.EPC
+
+                If IsStarted Then
+                    newEPC = newEPC.Replace("", "")
+                End If
+
+                serialLabel.Text = newEPC
+                writeEPCEnabled = True
+
+            Else
+                modelLabel.Text = "No tags available"
+            End If
+            modelLabel.Text = Nothing
+            modelLabel.ForeColor = Color.Black
+
+        Catch ex As Exception
+            modelLabel.Text = ex.Message
+            modelLabel.ForeColor = Color.Red
+        End Try
+
+        ' Can't configure unless there is at least one tag
+        ShowCountStatus(versionLabel)
+        writeEPC.Enabled = writeEPCEnabled
+
+    End Sub
+
+    ''' <summary>
+    ''' Example: ReadCount 10 and CurrentCount 4 show the processing text with 4, 10 and 6
+    ''' remaining. Once CurrentCount reaches ReadCount the selection-change text is shown, and with
+    ''' no reads only CurrentCount is reported.
+    ''' </summary>
+    Private Sub ShowCountStatus(ByVal statusLabel As Label)
+
+        If ReadCount > 0 Then
+            If CurrentCount < ReadCount Then
+                statusLabel.Text = String.Format(StringsEn.WriteEPCProcessingTags, CurrentCount, ReadCount,
+                                               (ReadCount - CurrentCount))
+            Else
+                statusLabel.Text = String.Format(StringsEn.TagSelectionChange, CurrentCount, ReadCount)
+            End If
+        Else
+            statusLabel.Text = String.Format(StringsEn.ActionTagCount, CurrentCount)
+        End If
+    End Sub
+
+    Private Sub OnShiftChanged(ByVal manager As ShiftManager)
+
+        Try
+            ' Shift events can arrive off the UI thread, so the handler re-posts itself with the
+            ' same argument and returns without waiting; controls are only touched on the UI
+            ' thread.
+            If Me.InvokeRequired Then
+                BeginInvoke(New ShiftManager.OnShiftChangeDelegate(AddressOf OnShiftChanged), manager)
+            Else
+
+                UpdateStatusLabel()
+
+                ' The tag display is refreshed only while the form validator passes; the status
+                ' label is updated regardless.
+                If _formValidator.IsValid(validEx) Then
+                    RefreshTagReading()
+                End If
+            End If
+        Catch ex As Exception
+        End Try
+
+    End Sub
+
+#Region "Device Control: Event Handlers"
+
+
+    ''' <summary>
+    ''' Connection, sent and stored events all just refresh the status text; the client, status and
+    ''' totals passed in are not used here.
+    ''' </summary>
+    Private Sub OnClientConnectionChanged(client As CoreClientControl, status As Boolean)
+        Try
+            If Me.InvokeRequired Then
+                BeginInvoke(New CoreClientControl.ConnectionStatusChangedDelegate(AddressOf OnClientConnectionChanged),
+                            client, status)
+            Else
+                UpdateStatusText()
+            End If
+        Catch ex As Exception
+            LogMgr.Log(LogLevel.Error, "Error OnConnectionStatus {0}", ex)
+        End Try
+    End Sub
+
+    Private Sub OnTagObservationSent(client As CoreClientControl, total As Integer)
+        Try
+            If Me.InvokeRequired Then
+                BeginInvoke(New CoreClientControl.TagObservationSentDelegate(AddressOf OnTagObservationSent), client,
+                            total)
+            Else
+                UpdateStatusText()
+            End If
+        Catch ex As Exception
+            LogMgr.Log(LogLevel.Error, "Error OnTagObservationSent {0}", ex)
+        End Try
+    End Sub
+
+    Private Sub OnTagObservationStored(client As CoreClientControl, total As Integer)
+        Try
+            If Me.InvokeRequired Then
+                BeginInvoke(New CoreClientControl.TagObservationStoredDelegate(AddressOf OnTagObservationStored),
+                            client, total)
+            Else
+                UpdateStatusText()
+            End If
+        Catch ex As Exception
+            LogMgr.Log(LogLevel.Error, "Error OnTagObservationStored {0}", ex)
+        End Try
+    End Sub
+
+#End Region
+
+#Region "M5e Objects: Event Handlers"
+
+    Private Sub OnM5eConnectionChanged(status As Boolean)
+        Try
+            If Me.InvokeRequired Then
+                BeginInvoke(New M5eControl.ConnectionStatusChangedDelegate(AddressOf OnM5eConnectionChanged), status)
+            Else
+                ' Run-mode controls are set last, after the reader status and disconnect handling
+                ' have run.
+                UpdateReaderStatus()
+                DeviceDisconnectedSafe()
+                SetRunModeControls()
+            End If
+        Catch ex As Exception
+            LogMgr.Log(LogLevel.Error, "Error OnStatusChange {0}", ex.Message)
+        End Try
+    End Sub
+
+    Private Sub OnReaderStatusChanged(client As M5eControl, status As M5eControl.CtrlState)
+        Try
+            If Me.InvokeRequired Then
+                BeginInvoke(New M5eControl.StatusChangeDelegate(AddressOf OnReaderStatusChanged), client, status)
+            Else
+                ' Every reader state change reruns the form load handling.
+                HandleFormLoad()
+            End If
+        Catch ex As Exception
+            LogMgr.Log(LogLevel.Error, "Error OnStatusChange {0}", ex.Message)
+        End Try
+    End Sub
+
+    Private Sub OnReaderInformationChanged(client As M5eControl, readerInfo As ReaderInformation)
+        Try
+            If Me.InvokeRequired Then
+                BeginInvoke(New M5eControl.ReaderInformationChangeDelegate(AddressOf OnReaderInformationChanged),
+                            client, readerInfo)
+            End If
+        Catch ex As Exception
+            LogMgr.Log(LogLevel.Error, "Error OnStatusChange {0}", ex.Message)
+        End Try
+    End Sub
+
+    Private Sub OnRfidTagsRead(client As M5eControl, tags As List(Of C1G2.RFIDTag))
+        Try
+            If Me.InvokeRequired Then
+                BeginInvoke(New M5eControl.RFIDTagsReadDelegate(AddressOf OnRfidTagsRead), client, tags)
+            Else
+
+                ' Tags read while logged out are dropped, as are reads in any mode other than
+                ' LoggedIn.
+                Select Case _runMode
+                    Case RunModes.LoggedOut
+                        Return
+                    Case RunModes.LoggedIn
+                        AddTagsToList(tags)
+                End Select
+
+            End If
+        Catch ex As Exception
+            LogMgr.Log(LogLevel.Error, "Error OnTagsRead {0}", ex.Message)
+        End Try
+    End Sub
+
+    Private Sub OnTagWriteResponse(client As Object, status As WriteTagRecord)
+        Try
+            If Me.InvokeRequired Then
+                BeginInvoke(New M5eControl.TagWriteResponseDelegate(AddressOf OnTagWriteResponse), client, status)
+            Else
+
+                ' A write result is applied only in LoggedIn mode while IsActive is set; any other
+                ' response is discarded.
+                Select Case _runMode
+                    Case RunModes.LoggedIn
+                        If IsActive Then
+                            HandleWriteTagResult(status)
+                        End If
+                End Select
+
+            End If
+
+        Catch ex As Exception
+            LogMgr.Log(LogLevel.Error, "Error OnTagWriteResponse {0}", ex.Message)
+        End Try
+    End Sub
+
+#End Region
+
+End Class

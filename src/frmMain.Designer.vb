@@ -1,0 +1,51 @@
+Partial Class frmMain
+    Inherits System.Windows.Forms.Form
+
+    Friend WithEvents ReadTagsStartStopButton As System.Windows.Forms.Button
+    Friend WithEvents WriteTagButton As System.Windows.Forms.Button
+    Friend WithEvents ItemNumberLabel As System.Windows.Forms.Label
+    Friend WithEvents MainStatusStrip As System.Windows.Forms.StatusStrip
+    Friend WithEvents Rg900StatusLabel As System.Windows.Forms.ToolStripStatusLabel
+    Friend WithEvents NextTagIdLabel As System.Windows.Forms.Label
+    Friend WithEvents TagInitStartStopButton As System.Windows.Forms.Button
+    Friend WithEvents CurrentShiftLabel As System.Windows.Forms.ToolStripStatusLabel
+    Friend WithEvents MessageValueLabel As System.Windows.Forms.Label
+    Friend WithEvents ResultLabel As System.Windows.Forms.Label
+    Friend WithEvents LastTagIdLabel As System.Windows.Forms.Label
+    Friend WithEvents ResultValueLabel As System.Windows.Forms.Label
+    Friend WithEvents HostStatusLabel As System.Windows.Forms.ToolStripStatusLabel
+    Friend WithEvents NextTagIdValueLabel As System.Windows.Forms.Label
+    Friend WithEvents LastTagIdValueLabel As System.Windows.Forms.Label
+    Friend WithEvents Separator1Label As System.Windows.Forms.Label
+    Friend WithEvents Separator2Label As System.Windows.Forms.Label
+    Friend WithEvents Label2 As System.Windows.Forms.Label
+    Friend WithEvents QuantityLabel As System.Windows.Forms.Label
+    Friend WithEvents CountLabel As System.Windows.Forms.Label
+    Friend WithEvents CountStatusLabel As System.Windows.Forms.Label
+    Friend WithEvents ClearInventoryButton As System.Windows.Forms.Button
+    Friend WithEvents InventoryColorUpdateTimer As System.Windows.Forms.Timer
+    Friend WithEvents ModesTabControl As System.Windows.Forms.TabControl
+    Friend WithEvents TagInitializingTabPage As System.Windows.Forms.TabPage
+    Friend WithEvents ReadTagsTabPage As System.Windows.Forms.TabPage
+    Friend WithEvents InventoryListView As System.Windows.Forms.ListView
+    Friend WithEvents TagIdColumnHeader As System.Windows.Forms.ColumnHeader
+    Friend WithEvents CountColumnHeader As System.Windows.Forms.ColumnHeader
+    Friend WithEvents LayoutPanel As System.Windows.Forms.TableLayoutPanel
+    Friend WithEvents MenuInitTagButton As System.Windows.Forms.Button
+    Friend WithEvents MenuReadTagButton As System.Windows.Forms.Button
+    Friend WithEvents VersionLabel As System.Windows.Forms.ToolStripStatusLabel
+    Friend WithEvents MenuButton As System.Windows.Forms.Button
+    Friend WithEvents MenuContextStrip As System.Windows.Forms.ContextMenuStrip
+    Friend WithEvents OptionsMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents MenuSeparator2 As System.Windows.Forms.ToolStripSeparator
+    Friend WithEvents ExitMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents DescriptionColumnHeader As System.Windows.Forms.ColumnHeader
+    Friend WithEvents FlashCountTimer As System.Windows.Forms.Timer
+    Friend WithEvents PanelSizeLabel As System.Windows.Forms.Label
+    Friend WithEvents QtyValueLabel As System.Windows.Forms.Label
+    Friend WithEvents ItemNumberValueLabel As System.Windows.Forms.Label
+    Friend WithEvents FirstLabel As System.Windows.Forms.Label
+    Friend WithEvents RunNumberTextBox As System.Windows.Forms.TextBox
+    Friend WithEvents ReadTagCountLabel As System.Windows.Forms.Label
+    Friend WithEvents FourthLabel As System.Windows.Forms.Label
+End Class
