@@ -31,6 +31,7 @@ Public Class AppConfig
     Private Const DEFAULT_InstalledResourceCode2 As String = "IuRt0b0Wzqjnj3dIbqMTrD+K8PVMfD9WvHN7IAE8ktQ="
     Private Const DEFAULT_InstalledResourceCode3 As String = "8nGhIr9CMMfCF7TLimb4tDJbnBghYn3KFpJP/zLWqnE="
     Private Const DEFAULT_VerboseLogging As Boolean = False
+    Private Const DEFAULT_AllowOffline As Boolean = True
     Private Const DEFAULT_WindowState As FormWindowState = FormWindowState.Normal
 
     Private Const DEFAULT_SQLInitialCatalog As String = "CWSSnapshot"
@@ -50,7 +51,12 @@ Public Class AppConfig
     Private Shared ReadOnly DEFAULT_Shift2StartTime As TimeSpan = New TimeSpan(14, 0, 0)
     Private Shared ReadOnly DEFAULT_Shift3StartTime As TimeSpan = New TimeSpan(22, 0, 0)
     Private Shared ReadOnly DEFAULT_Location As Point = New Point(0, 0)
+    Private Shared ReadOnly DEFAULT_WindowSize As Size = New Size(796, 551)
 #End Region
+
+    Public Sub New()
+        SetDefaults()
+    End Sub
 
     ''' <summary>
     ''' Assigns every stored property, so a new property needs a line here to get a default.
@@ -82,9 +88,11 @@ Public Class AppConfig
         InstalledResourceCode2 = DEFAULT_InstalledResourceCode2
         InstalledResourceCode3 = DEFAULT_InstalledResourceCode3
         VerboseLogging = False
+        AllowOffline = DEFAULT_AllowOffline
 
         ' Defaults when starting the application
         Location = DEFAULT_Location
+        WindowSize = DEFAULT_WindowSize
         WindowState = FormWindowState.Normal
 
         SQLDataSource = DEFAULT_SQLDataSource
@@ -132,6 +140,8 @@ Public Class AppConfig
     Public Property InstalledResourceCode2 As String
     Public Property InstalledResourceCode3 As String
     Public Property VerboseLogging As Boolean
+    ' Observations are stored while the core server is away
+    Public Property AllowOffline As Boolean
 
     ' DBMS
     Public Property SQLDataSource As String
@@ -144,6 +154,9 @@ Public Class AppConfig
 
     ' The window's location on the screen
     Public Property Location As Point
+
+    ' The window's size
+    Public Property WindowSize As Size
 
     ' The window's state (minimized, normal, maximized)
     <DefaultValue(FormWindowState.Normal)>
@@ -163,9 +176,8 @@ Public Class AppConfig
 
         Dim provider As New ConfigurationFileConfigurationProvider(Of AppConfig)() With {.ConfigurationSection = sectionName}
         With provider
-            ' %sectionname% is filled in with the section name, so each section gets its own XML
-            ' file in the storage folder.
-            .ConfigurationFile = IO.Path.Combine(ConfigStore.StoragePath, "%sectionname%.XML")
+            ' Each section gets its own XML file, named after it, in the storage folder.
+            .ConfigurationFile = IO.Path.Combine(ConfigStore.StoragePath, sectionName & ".XML")
             ' These names must match the property names exactly. A renamed property would be
             ' stored without encryption.
             .PropertiesToEncrypt = "SQLUser,SQLPassword"

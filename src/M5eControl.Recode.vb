@@ -107,12 +107,12 @@ Partial Public Class M5eControl
                 End If
 
                 For Each MemTag As RFIDTag In TagList
-                    If Not mWriteTagMgr.TagExists(MemTag.TagId) Then
+                    If Not mRecodeTagMgr.TagExists(MemTag.TagId) Then
                         ' Unknown tags are validated and recorded; from then on they take the
                         ' status path below.
                         Dim FailedValidation As Boolean = ValidateTagRecodeStatus(MemTag)
                     Else
-                        Dim TagRecode As WriteTagRecord = mWriteTagMgr.GetTag(MemTag.TagId)
+                        Dim TagRecode As WriteTagRecord = mRecodeTagMgr.GetTag(MemTag.TagId)
                         Select Case TagRecode.Status
                             Case WriteTagRecord.TagStatus.NotProcessed, WriteTagRecord.TagStatus.WriteFailed
                                 If WriteRecodeData(TagRecode) Then
@@ -129,7 +129,7 @@ Partial Public Class M5eControl
                                 ' A written tag that reads back different is written again rather
                                 ' than failed.
                                 If Not MemTag.EPCData.Equals(TagRecode.NewTag) Then
-                                    Log(LogLevel.Warn, "Controller - Recoded tag did not verify")
+                                    Log(LogLevel.Warning, "Controller - Recoded tag did not verify")
                                     TagRecode.Status = WriteTagRecord.TagStatus.NotProcessed
                                     If WriteRecodeData(TagRecode) Then
                                         TagRecode.FailureMsg = Nothing
@@ -162,7 +162,7 @@ Partial Public Class M5eControl
                         End Select
                         ' Records are looked up by tag ID, so the next pass acts on this updated
                         ' status.
-                        mWriteTagMgr.UpdateTag(TagRecode)
+                        mRecodeTagMgr.UpdateTag(TagRecode)
                     End If
                 Next
             End If
@@ -251,7 +251,7 @@ Partial Public Class M5eControl
 
         ' Every tag seen is recorded, rejected ones included, so each tag is validated only once
         ' per manager.
-        mWriteTagMgr.AddTag(TagRecode.TagId, TagRecode)
+        mRecodeTagMgr.AddTag(TagRecode.TagId, TagRecode)
         Return FailValidation
     End Function
 End Class

@@ -63,7 +63,7 @@ Partial Public Class M5eControl
                 ' mCurrentTagId holds the tag being worked on across passes. A different tag
                 ' appearing before that one is reported ends the write with WrongTag.
                 If Not IsEmptyString(mCurrentTagId) AndAlso mCurrentTagId <> TA.TagId Then
-                    Log(LogLevel.Warn, "Controller - Expected tag %s but found tag %s", mCurrentTagId, TA.TagId)
+                    Log(LogLevel.Warning, "Controller - Expected tag %s but found tag %s", mCurrentTagId, TA.TagId)
                     If mWriteTagMgr.TagExists(mCurrentTagId) Then
                         TempWriteTagRec = mWriteTagMgr.GetTag(mCurrentTagId)
                         TempWriteTagRec.ErrorCode = WriteTagRecord.TagError.WrongTag

@@ -228,6 +228,54 @@ Partial Public Class M5eControl
         End Set
     End Property
 
+    Public Sub New()
+        mEventQueue = New BlockingQueue(Of CtrlEvent)
+        mKillTagEvent = New System.Threading.ManualResetEvent(False)
+        mRecodeTagEvent = New System.Threading.ManualResetEvent(False)
+        mFinishRecodeTagEvent = New System.Threading.ManualResetEvent(False)
+        mWriteTagEvent = New System.Threading.ManualResetEvent(False)
+        mPollReaderEvent = New System.Threading.ManualResetEvent(False)
+        mReadTagStopped = New System.Threading.AutoResetEvent(False)
+        mWriteTagStopped = New System.Threading.AutoResetEvent(False)
+        mKillTagStopped = New System.Threading.AutoResetEvent(False)
+        mProcessTimeOutTimer = New System.Threading.Timer(AddressOf ProcessTimeoutCallback, Nothing, _
+                                                          System.Threading.Timeout.Infinite, System.Threading.Timeout.Infinite)
+        BaudRateList = New List(Of Integer) From {9600, 115200, 230400}
+        mWakeupInterval = DEFAULT_WAKEUP_INTERVAL_MS
+        mAntenna = Antennas.Antenna1
+    End Sub
+
+    ''' <summary>
+    ''' The reader that the settings name, at the settings' transmit power.
+    ''' </summary>
+    Public Shared Function CreateReader() As M5eControl
+        Return New M5eControl With {.SerialNumber = App.Configuration.RG900_SerialNumber, _
+                                    .TxPower_dBm = App.Configuration.RG900_TxPower_dBm}
+    End Function
+
+    ''' <summary>
+    ''' Stops the controller thread, which disconnects the reader, and releases the timer.
+    ''' </summary>
+    Public Shared Sub DestroyReader(ByVal Reader As M5eControl)
+        Reader.Stop(2000)
+        Reader.mProcessTimeOutTimer.Dispose()
+    End Sub
+
+    ''' <summary>
+    ''' True while the controller runs with a reader connected.
+    ''' </summary>
+    Public Overrides ReadOnly Property Enabled As Boolean
+        Get
+            Return MyBase.Enabled AndAlso IsConnected
+        End Get
+    End Property
+
+    Public ReadOnly Property StatusText As String
+        Get
+            Return mCurrentState.ToString()
+        End Get
+    End Property
+
     Public Overrides ReadOnly Property Name As String
         Get
             Return "Mercury5eControl"
@@ -269,7 +317,7 @@ Partial Public Class M5eControl
             StopTagReadSuccess = True
         Else
             'Timed out waiting on Read Tag to stop
-            Log(LogLevel.Warn, "Controller - Timed out waiting in Stop Read Tag")
+            Log(LogLevel.Warning, "Controller - Timed out waiting in Stop Read Tag")
         End If
         Return StopTagReadSuccess
     End Function
@@ -302,7 +350,7 @@ Partial Public Class M5eControl
             StopTagWriteSuccess = True
         Else
             'Timed out waiting on Write Tag to stop
-            Log(LogLevel.Warn, "Controller - Timed out waiting in Stop Write Tag")
+            Log(LogLevel.Warning, "Controller - Timed out waiting in Stop Write Tag")
         End If
         Return StopTagWriteSuccess
     End Function
@@ -331,7 +379,7 @@ Partial Public Class M5eControl
             StopTagKillSuccess = True
         Else
             'Timed out waiting on Kill Tag to stop
-            Log(LogLevel.Warn, "Controller - Timed out waiting in Stop Kill Tag")
+            Log(LogLevel.Warning, "Controller - Timed out waiting in Stop Kill Tag")
         End If
         Return StopTagKillSuccess
     End Function
@@ -450,6 +498,8 @@ Partial Public Class M5eControl
             ' Both events share one handler. Only the rewrite flag differs, and it decides which
             ' tags HandleTagWriteNewTag accepts.
             Case CtrlEventId.WriteTagStart, CtrlEventId.ReWriteTagStart
+                ' Each write starts with no tags seen, so a tag written before is judged anew.
+                ClearWriteTagBuffer()
                 mTagDataToWrite = DirectCast(Event_.Data, EPCEncoding)
                 mTagRewrite = (Event_.EventId = CtrlEventId.ReWriteTagStart)
                 mIsIdle = False

@@ -1,9 +1,8 @@
-Imports Instances
-Imports RenleTro.CabineTRACK.CWS.Comm
-Imports RenleTro.Logger
-Imports RenleTro.Windows.Forms
-Imports RenleTro.RFID
-Imports RenleTro.RFID.ThingMagic
+Imports NorthernApex.CabineTRACK.CWS.Comm
+Imports NorthernApex.Logger
+Imports NorthernApex.Windows.Forms
+Imports NorthernApex.RFID
+Imports NorthernApex.RFID.ThingMagic
 
 Partial Public Class frmMain
     Inherits System.Windows.Forms.Form
@@ -31,14 +30,15 @@ Partial Public Class frmMain
         MyBase.OnLoad(e)
 
         ' Show the version
-        tsslVersion.Text = String.Format(ResourceStringLookup.GetString(3126), My.Application.Info.Version.ToString())
+        VersionLabel.Text = String.Format(ResourceStringLookup.GetString(3126), My.Application.Info.Version.ToString())
 
         CenterToScreen()
+        RestoreWindowState()
 
         GPIO_Start()
 
         ' Set the log level based on configuration
-        If App.Configuration.IsDebug() Then
+        If App.Configuration.VerboseLogging Then
             ' The log level is set before the first Logger.Log call, so the startup message
             ' already follows the debug setting.
             Globals.Logger.LogLevel = LogLevel.All
@@ -46,24 +46,24 @@ Partial Public Class frmMain
             Globals.Logger.LogLevel = LogLevel.None
         End If
 
-        Logger.Log(LogLevel.Info, ResourceStringLookup.GetString(3151), If(App.Configuration.IsDebug(), ResourceStringLookup.GetString(3207), ResourceStringLookup.GetString(3190)))
+        Logger.Log(LogLevel.Info, ResourceStringLookup.GetString(3151), If(App.Configuration.VerboseLogging, ResourceStringLookup.GetString(3207), ResourceStringLookup.GetString(3190)))
 
         'setup our form validator
         _formValidator = New FormValidator
         ' The handler is attached before the validator is registered, so every validation result
         ' reaches it.
         AddHandler _formValidator.ControlValidated, AddressOf frmMain_FormValidatorSet
-        _formValidator.AddCustomValidator(tbRunNumber, Nothing, AddressOf ValidateRunNumber, True)
+        _formValidator.AddCustomValidator(RunNumberTextBox, Nothing, AddressOf ValidateRunNumber, True)
 
         ' Clear our fields
-        lblShift.Text = Nothing
-        lblOperator.Text = Nothing
-        lblTagCount.Text = Nothing
-        lblCurrentTag.Text = Nothing
-        lblStatus.Text = Nothing
-        lblItem.Text = Nothing
-        lblQuantity.Text = Nothing
-        lblColor.Text = Nothing
+        CurrentShiftLabel.Text = Nothing
+        MessageValueLabel.Text = Nothing
+        CountStatusLabel.Text = Nothing
+        NextTagIdValueLabel.Text = Nothing
+        ResultValueLabel.Text = Nothing
+        ItemNumberValueLabel.Text = Nothing
+        QtyValueLabel.Text = Nothing
+        PanelSizeLabel.Text = Nothing
 
         ' Disable unallowed modes
         DisableRunModes()
@@ -74,7 +74,7 @@ Partial Public Class frmMain
         _runMode = RunModes.Idle
 
         '--Setup our shift
-        _shiftManager = ShiftManager.CreateDefaultManager(App.Configuration.GetShiftStart, App.Configuration.GetShiftLength, App.Configuration.GetShiftCount)
+        _shiftManager = ShiftManager.CreateDefaultManager(App.Configuration.Shift1StartTime, App.Configuration.Shift2StartTime, App.Configuration.Shift3StartTime)
         AddHandler _shiftManager.OnShiftChange, AddressOf OnShiftChanged
         ' The tag manager belongs to the shift manager created above, so it follows shift changes.
         _tagManager = ShiftManager.GetTagManager(_shiftManager)
@@ -83,19 +83,19 @@ Partial Public Class frmMain
         UpdateStatusLabel()
 
         ' Fall back to the default cabinet ID
-        If String.IsNullOrEmpty(App.Configuration.GetCabinetID) Then
+        If String.IsNullOrEmpty(App.Configuration.StationName) Then
 
             ' The fallback cabinet ID must be stored before CreateClient below, which reads it.
-            App.Configuration.SetCabinetID(ResourceStringLookup.GetString(172))
+            App.Configuration.StationName = ResourceStringLookup.GetString(172)
 
             Dim saved As Boolean = App.Configuration.Write()
 
         End If
 
         ' Create our comms client
-        _coreClient = CoreClientControl.CreateClient(App.Configuration.GetCabinetID, Globals.SiteComms, App.Configuration.GetAllowOffline)
-        AddHandler _coreClient.ConnectionStatusChanged, AddressOf myComms_ConnectionStatusChanged
-        AddHandler _coreClient.TagObservationSent, AddressOf myComms_TagObservationSent
+        _coreClient = CoreClientControl.CreateClient(App.Configuration.StationName, Globals.SiteComms, App.Configuration.AllowOffline)
+        AddHandler _coreClient.ConnectionStatusChanged, AddressOf OnClientConnectionChanged
+        AddHandler _coreClient.TagObservationSent, AddressOf OnTagObservationSent
         AddHandler _coreClient.TagObservationStored, AddressOf OnTagObservationStored
         IdleManager.AddControl(_coreClient)
         CoreClientControl.EnableOptions(_coreClient, True, True, True)
@@ -112,13 +112,12 @@ Partial Public Class frmMain
         AddHandler _readerControl.KillTagResponse, AddressOf OnKillTagResponse
         AddHandler _readerControl.RecodeResponse, AddressOf OnRecodeResponse
         AddHandler _readerControl.RFIDTagRead, AddressOf OnRfidTagRead
-        _readerControl.SplitDelimeters = App.Configuration.GetDelimter
-        _readerControl.AntennaPort = Antennas.Antenna1
-        _readerControl.PowerLevel = App.Configuration.GetAntennaPowerLevel
+        _readerControl.Antenna = Antennas.Antenna1
+        _readerControl.TxPower_dBm = App.Configuration.RG900_TxPower_dBm
         IdleManager.AddControl(_readerControl)
 
         ' Finally, start up the UI in a known state.
-        SelectButton(btnTagInitialization)
+        SelectButton(MenuInitTagButton)
 
     End Sub
 
@@ -140,9 +139,9 @@ Partial Public Class frmMain
             ' Stop automatically?
             Select Case _runMode
                 Case RunModes.TagInitialization
-                    SelectButton(btnTagInitialization)
+                    SelectButton(MenuInitTagButton)
                 Case RunModes.ReadTags
-                    SelectButton(btnReadTags)
+                    SelectButton(MenuReadTagButton)
                 Case RunModes.Idle
                     ' Can't be Idle at this point.
             End Select
@@ -158,6 +157,7 @@ Partial Public Class frmMain
     Protected Overrides Sub OnClosed(ByVal e As System.EventArgs)
 
         MyBase.OnClosed(e)
+        SaveWindowState()
 
         'stop and release our rfid processor
         If _readerControl IsNot Nothing Then
@@ -170,12 +170,12 @@ Partial Public Class frmMain
         If _coreClient IsNot Nothing Then
             CoreClientControl.EnableOptions(_coreClient, False, False, False)
 
-            RemoveHandler _coreClient.TagObservationSent, AddressOf myComms_TagObservationSent
+            RemoveHandler _coreClient.TagObservationSent, AddressOf OnTagObservationSent
             RemoveHandler _coreClient.TagObservationStored, AddressOf OnTagObservationStored
             Dim disconnected As Boolean = _coreClient.Disconnect(5000)
             ' This handler stays attached until after Disconnect, so a status change raised during
             ' the disconnect can still be handled.
-            RemoveHandler _coreClient.ConnectionStatusChanged, AddressOf myComms_ConnectionStatusChanged
+            RemoveHandler _coreClient.ConnectionStatusChanged, AddressOf OnClientConnectionChanged
         End If
 
         'release the gpio controller
@@ -200,14 +200,14 @@ Partial Public Class frmMain
 
     Private Sub OnTabChanged(ByVal sender As Object, ByVal e As System.Windows.Forms.TabControlEventArgs)
 
-        If e.TabPage Is Me.TabPage1 Then
+        If e.TabPage Is Me.TagInitializingTabPage Then
             ' Clear our form.
-            tbRunNumber.Text = Nothing
-            lblItem.Text = Nothing
+            RunNumberTextBox.Text = Nothing
+            ItemNumberValueLabel.Text = Nothing
             ' ProcessIdleState reads these labels, so clearing them stops an old run's item and
             ' quantity from starting a new run.
-            lblQuantity.Text = Nothing
-            lblColor.Text = Nothing
+            QtyValueLabel.Text = Nothing
+            PanelSizeLabel.Text = Nothing
         End If
 
     End Sub
@@ -223,7 +223,7 @@ Partial Public Class frmMain
                     SetReaderMode(True)
                 Case RunModes.ReadTags, RunModes.RecodeTags, RunModes.KillTags, RunModes.RepairFinishTags
                     ' Reading modes do not use the refresh timer, so it is stopped.
-                    tmrRefresh.Enabled = False
+                    FlashCountTimer.Enabled = False
             End Select
             SetRunModeControls()
         End If
@@ -251,9 +251,9 @@ Partial Public Class frmMain
 
         ' The labels are cleared first, so a failed or empty lookup never leaves the previous
         ' run's details on screen.
-        lblItem.Text = Nothing
-        lblQuantity.Text = Nothing
-        lblColor.Text = Nothing
+        ItemNumberValueLabel.Text = Nothing
+        QtyValueLabel.Text = Nothing
+        PanelSizeLabel.Text = Nothing
 
         Dim Result As Boolean
 
@@ -270,10 +270,10 @@ Partial Public Class frmMain
                 If _coreClient.LookupCWSRFIDTag(runNumber, RfidRecord, False, DateTime.MinValue) Then
 
                     ' These labels come from RfidRecord only after LookupCWSRFIDTag returns True.
-                    lblItem.Text = RfidRecord.ItemNumber
-                    lblQuantity.Text = RfidRecord.Quantity.ToString()
+                    ItemNumberValueLabel.Text = RfidRecord.ItemNumber
+                    QtyValueLabel.Text = RfidRecord.Quantity.ToString()
 
-                    lblColor.Text = String.Format(ResourceStringLookup.GetString(3432), RfidRecord.PanelWidthASCII, RfidRecord.PanelLengthASCII)
+                    PanelSizeLabel.Text = String.Format(ResourceStringLookup.GetString(3432), RfidRecord.PanelWidthASCII, RfidRecord.PanelLengthASCII)
 
                     Result = True
 
@@ -298,16 +298,16 @@ Partial Public Class frmMain
 
         If _runMode = RunModes.Idle Then
 
-            _tagManager.ItemNumber = lblItem.Text
-            _tagManager.StationID = App.Configuration.GetStationID
+            _tagManager.ItemNumber = ItemNumberValueLabel.Text
+            _tagManager.StationID = App.Configuration.AWC96_StationId
 
             ' ReadCount comes from the quantity label that a successful run lookup filled in.
             ' Empty, non-numeric, zero or negative values leave the screen Idle and start nothing.
-            If Integer.TryParse(lblQuantity.Text.Trim(), ReadCount) AndAlso ReadCount >= 1 Then
+            If Integer.TryParse(QtyValueLabel.Text.Trim(), ReadCount) AndAlso ReadCount >= 1 Then
 
                 CurrentCount = 0
 
-                App.Configuration.SetLastItemNumber(lblItem.Text)
+                App.Configuration.LastItemNumber = ItemNumberValueLabel.Text
 
                 ' Save it.
                 Dim saved As Boolean = App.Configuration.Write()
@@ -316,7 +316,7 @@ Partial Public Class frmMain
                 ' TagInitialization.
                 SetRunMode(RunModes.TagInitialization)
                 RefreshTagReading()
-                _readerControl.StartReading()
+                _readerControl.StartReadTag(System.Threading.Timeout.Infinite)
                 RefreshTagDisplay()
 
             End If

@@ -4,7 +4,7 @@ Imports NorthernApex.CabineTRACK.AWC
 Imports NorthernApex.RFID.EPCglobal
 Imports NorthernApex.RFID
 Imports NorthernApex.CabineTRACK.CWS.Comm
-Imports Instances
+Imports NorthernApex.Windows.Forms
 
 Partial Public Class frmMain
     Inherits System.Windows.Forms.Form
@@ -16,18 +16,18 @@ Partial Public Class frmMain
     ''' full-stop steps, and the final call runs in both cases.
     ''' </summary>
     Private Sub SetReaderMode(ByVal fullStop As Boolean)
-        If _runMode = IntConstants.Value(2184) Then
-            SingletonHolder0212.Invoke(InstanceHolder0842.Invoke(Me), Nothing)
-            SetScanning(IntConstants.Value(2188) <> 0)
-            SetRunMode(CType(IntConstants.Value(2192), RunModes))
+        If _runMode = RunModes.TagInitialization Then
+            NextTagIdValueLabel.Text = Nothing
+            SetScanning(False)
+            SetRunMode(RunModes.Idle)
 
             If fullStop Then
-                SingletonHolder0212.Invoke(MirrorHolder.Invoke(Me), Nothing)
-                SingletonHolder137.Invoke(InstanceHolder0323.Invoke(Me), Nothing)
-                SingletonHolder0212.Invoke(SingletonHolder009.Invoke(Me), Nothing)
-                SingletonHolder0212.Invoke(InstanceHolder0223.Invoke(Me), Nothing)
+                ItemNumberValueLabel.Text = Nothing
+                RunNumberTextBox.Text = Nothing
+                QtyValueLabel.Text = Nothing
+                PanelSizeLabel.Text = Nothing
             End If
-            InstanceHolder1023.Invoke(InstanceHolder0323.Invoke(Me))
+            RunNumberTextBox.Focus()
 
         End If
     End Sub
@@ -38,13 +38,13 @@ Partial Public Class frmMain
     ''' tag must also be a TDS.EPCEncoding, or DirectCast throws.
     ''' </summary>
     Private Sub SetCurrentTag(ByVal tag As IAWCTag)
-        SetScanning(IntConstants.Value(2196) <> 0)
+        SetScanning(True)
 
         CurrentTag = tag
         If Not IsStarted Then
-            SingletonHolder105.Invoke(_readerControl, IntConstants.Value(2200), DirectCast(tag, TDS.EPCEncoding))
+            _readerControl.StartWriteTag(10000, DirectCast(tag, TDS.EPCEncoding))
         Else
-            SingletonHolder117.Invoke(_readerControl, IntConstants.Value(2204), DirectCast(tag, TDS.EPCEncoding))
+            _readerControl.StartReWriteTag(10000, DirectCast(tag, TDS.EPCEncoding))
         End If
     End Sub
     ''' <summary>
@@ -52,62 +52,62 @@ Partial Public Class frmMain
     ''' from the tag manager.
     ''' </summary>
     Private Sub HandleWriteTagResult(ByVal record As WriteTagRecord)
-        If SelfHolder095.Invoke(record) Then
-            SendTagObservation(DirectCast(RecordTagHolder.Invoke(record), IAWCTag))
-            CurrentCount += IntConstants.Value(2208)
-            Dim nextTag As IAWCTag = SelfHolder097.Invoke(_tagManager)
-            SingletonHolder0212.Invoke(InstanceHolder0942.Invoke(Me), ResourceStringLookup.GetString(3451))
-            SingletonHolder041.Invoke(InstanceHolder0942.Invoke(Me), InstanceHolder0462.InvokeStatic())
-            SingletonHolder0212.Invoke(InstanceHolder0832.Invoke(Me), SingletonHolder0472.Invoke(RecordTagHolder.Invoke(record)))
+        If record.Success Then
+            SendTagObservation(DirectCast(record.NewTag, IAWCTag))
+            CurrentCount += 1
+            Dim nextTag As IAWCTag = _tagManager.NextTag()
+            ResultValueLabel.Text = ResourceStringLookup.GetString(3451)
+            ResultValueLabel.ForeColor = Color.Green
+            LastTagIdValueLabel.Text = record.NewTag.ToString()
 
             ' The tag is cleared so the refresh that follows does not treat the written tag as
             ' still pending.
             CurrentTag = Nothing
             RefreshTagReading()
-            SelfHolder047.Invoke(CargoHolder.Invoke(Me), GlassHolder.InvokeStatic())
-            InstanceHolder0312.Invoke(SingletonHolder104.Invoke(Me), IntConstants.Value(2212) <> 0)
+            CountStatusLabel.BackColor = Color.Yellow
+            FlashCountTimer.Enabled = False
         Else
 
-            Select Case RecordErrorHolder.Invoke(record)
+            Select Case record.ErrorCode
                 Case WriteTagRecord.TagError.NoTagFound
-                    SingletonHolder0212.Invoke(InstanceHolder0942.Invoke(Me), SingletonHolder0992.Invoke(record))
-                    SingletonHolder041.Invoke(InstanceHolder0942.Invoke(Me), InstanceHolder0462.InvokeStatic())
+                    ResultValueLabel.Text = record.FailureMsg
+                    ResultValueLabel.ForeColor = Color.Green
                     ' Returning here skips the limit prompt and the display refresh at the end of
                     ' this method; every other error case falls through to them.
                     Return
 
-                Case WriteTagRecord.TagError.MultiTagError
-                    SingletonHolder0212.Invoke(InstanceHolder0942.Invoke(Me), SelfHolder074.InvokeStatic(ResourceStringLookup.GetString(3486), SingletonHolder0992.Invoke(record)))
-                    SingletonHolder041.Invoke(InstanceHolder0942.Invoke(Me), InstanceHolder0432.InvokeStatic())
+                Case WriteTagRecord.TagError.MultipleTags
+                    ResultValueLabel.Text = String.Format(ResourceStringLookup.GetString(3486), record.FailureMsg)
+                    ResultValueLabel.ForeColor = Color.Red
                 ' When not started, a tag is drawn from the tag manager and discarded, moving the
                 ' manager past it before the reading is refreshed.
-                Case WriteTagRecord.TagError.NewTagError
+                Case WriteTagRecord.TagError.WrongTag
                     If Not IsStarted Then
-                        Dim unusedTag As IAWCTag = SelfHolder097.Invoke(_tagManager)
+                        Dim unusedTag As IAWCTag = _tagManager.NextTag()
 
                     End If
 
                     RefreshTagReading()
                 Case WriteTagRecord.TagError.None
-                    SingletonHolder0212.Invoke(InstanceHolder0942.Invoke(Me), SingletonHolder0992.Invoke(record))
-                    SingletonHolder041.Invoke(InstanceHolder0942.Invoke(Me), InstanceHolder0462.InvokeStatic())
+                    ResultValueLabel.Text = record.FailureMsg
+                    ResultValueLabel.ForeColor = Color.Green
                 Case Else
-                    SingletonHolder0212.Invoke(InstanceHolder0942.Invoke(Me), SelfHolder074.InvokeStatic(ResourceStringLookup.GetString(3486), SingletonHolder0992.Invoke(record)))
-                    SingletonHolder041.Invoke(InstanceHolder0942.Invoke(Me), InstanceHolder0432.InvokeStatic())
+                    ResultValueLabel.Text = String.Format(ResourceStringLookup.GetString(3486), record.FailureMsg)
+                    ResultValueLabel.ForeColor = Color.Red
             End Select
         End If
         ' These are And, not AndAlso, so every operand is evaluated and the success check runs
         ' again even when the count test already fails; the prompt appears only for a successful
         ' write.
-        If ReadCount > IntConstants.Value(2216) And If(CurrentCount < ReadCount, 1, 0) = IntConstants.Value(2220) And SelfHolder095.Invoke(record) Then
-            Dim result As DialogResult = CType(IntConstants.Value(2224), DialogResult)
-            result = SelfHolder081.InvokeStatic(ResourceStringLookup.GetString(3503), ResourceStringLookup.GetString(3598), CType(IntConstants.Value(2228), MessageBoxButtons), CType(IntConstants.Value(2232), MessageBoxIcon))
+        If ReadCount > 0 And If(CurrentCount < ReadCount, 1, 0) = 0 And record.Success Then
+            Dim result As DialogResult = DialogResult.None
+            result = MessageBox.Show(ResourceStringLookup.GetString(3503), ResourceStringLookup.GetString(3598), MessageBoxButtons.YesNo, MessageBoxIcon.Question)
             ' Any result other than the two compared here leaves the display unrefreshed.
-            If result = IntConstants.Value(2236) Then
+            If result = DialogResult.Yes Then
                 RefreshTagDisplay()
-            ElseIf result = IntConstants.Value(2240) Then
-                SetScanning(IntConstants.Value(2244) <> 0)
-                SetReaderMode(IntConstants.Value(2248) <> 0)
+            ElseIf result = DialogResult.No Then
+                SetScanning(False)
+                SetReaderMode(True)
 
             End If
         Else
@@ -122,7 +122,7 @@ Partial Public Class frmMain
 
                     ProcessIdleState2()
                 Case RunModes.TagInitialization
-                    FerryHolder.Invoke(InstanceHolder0473.Invoke(Me), IntConstants.Value(2252) <> 0)
+                    ReadTagsStartStopButton.Enabled = False
                     Exit Select
                 Case RunModes.ReadTags
 
@@ -132,10 +132,10 @@ Partial Public Class frmMain
     End Sub
 
     Private Sub OnRefreshTimerStart(ByVal sender As Object, ByVal e As EventArgs)
-        HostelHolder.Invoke(InstanceHolder024.Invoke(InstanceHolder0862.Invoke(Me)))
+        InventoryListView.Items.Clear()
         ' The limit is reset to a fixed value on every timer start, discarding any earlier limit.
-        LimitCount = IntConstants.Value(2256)
-        SingletonHolder0212.Invoke(CountLabelHolder.Invoke(Me), InstanceHolder054.InvokeStatic(LimitCount))
+        LimitCount = 0
+        CountLabel.Text = CStr(LimitCount)
 
     End Sub
 
@@ -143,18 +143,18 @@ Partial Public Class frmMain
         ' Only the zero value of RunModes starts this sequence; any other mode leaves the reader
         ' untouched.
         If _runMode = 0 Then
-            SetRunMode(CType(IntConstants.Value(2260), RunModes))
-            InstanceHolder048.Invoke(SelfHolder024.Invoke(Me), IntConstants.Value(2264))
-            InstanceHolder0312.Invoke(SelfHolder024.Invoke(Me), IntConstants.Value(2268) <> 0)
-            InstanceHolder1362.Invoke(_readerControl, IntConstants.Value(2272))
+            SetRunMode(RunModes.ReadTags)
+            InventoryColorUpdateTimer.Interval = 1000
+            InventoryColorUpdateTimer.Enabled = True
+            _readerControl.StartReadTag(System.Threading.Timeout.Infinite)
         End If
     End Sub
     Private Sub ProcessReadTags()
-        If _runMode = IntConstants.Value(2276) Then
-            InstanceHolder0312.Invoke(SelfHolder024.Invoke(Me), IntConstants.Value(2280) <> 0)
+        If _runMode = RunModes.ReadTags Then
+            InventoryColorUpdateTimer.Enabled = False
 
-            Dim started As Boolean = SingletonHolder088.Invoke(_readerControl, IntConstants.Value(2284))
-            SetRunMode(CType(IntConstants.Value(2288), RunModes))
+            Dim started As Boolean = _readerControl.StopReadTagWithWait(1500)
+            SetRunMode(RunModes.Idle)
         End If
     End Sub
 
@@ -164,7 +164,7 @@ Partial Public Class frmMain
     End Sub
 
     Private Sub OnMenuDropDownOpening(ByVal sender As Object, ByVal e As EventArgs)
-        DropDownShowHolder.Invoke(SelfHolder132.Invoke(Me), InstanceHolder025.Invoke(SingletonHolder141.Invoke(Me), New Point(IntConstants.Value(2292), IntConstants.Value(2296))), CType(IntConstants.Value(2300), ToolStripDropDownDirection))
+        MenuContextStrip.Show(MenuButton.PointToScreen(New Point(0, 0)), ToolStripDropDownDirection.AboveRight)
     End Sub
 
 
@@ -172,94 +172,94 @@ Partial Public Class frmMain
 
 
         ' The options dialog opens only after the configured password is accepted.
-        If ValidatePassword(SingletonHolder001.Invoke(App.Configuration)) Then
-            Dim optionsForm As frmOptions = SingletonHolder050.InvokeStatic(_readerControl, _runMode <> IntConstants.Value(2304))
+        If ValidatePassword(App.Configuration.SQLPassword) Then
+            Dim optionsForm As frmOptions = New frmOptions(_readerControl, _runMode <> RunModes.Idle)
             Try
                 ' Settings are captured before the options dialog opens so that the checks after
                 ' it can tell what the user changed.
-                Dim oldByte1 As Byte = ConfigByteHolder.Invoke(App.Configuration)
-                Dim oldByte2 As Byte = InstanceHolder104.Invoke(App.Configuration)
-                Dim oldByte3 As Byte = InstanceHolder108.Invoke(App.Configuration)
-                Dim oldByte4 As Byte = SingletonHolder0792.Invoke(App.Configuration)
+                Dim oldByte1 As Byte = App.Configuration.AWC96_MfrCode
+                Dim oldByte2 As Byte = App.Configuration.AWC96_FilterValue
+                Dim oldByte3 As Byte = App.Configuration.AWC96_ProcCode
+                Dim oldByte4 As Byte = App.Configuration.AWC96_PlantCode
 
-                Dim oldTime1 As TimeSpan = SingletonHolder052.Invoke(App.Configuration)
-                Dim oldTime2 As TimeSpan = ConfigTimeHolder.Invoke(App.Configuration)
-                Dim oldTime3 As TimeSpan = SingletonHolder112.Invoke(App.Configuration)
-                Dim oldText As String = SingletonHolder0132.Invoke(App.Configuration)
+                Dim oldTime1 As TimeSpan = App.Configuration.Shift1StartTime
+                Dim oldTime2 As TimeSpan = App.Configuration.Shift2StartTime
+                Dim oldTime3 As TimeSpan = App.Configuration.Shift3StartTime
+                Dim oldText As String = App.Configuration.CoreEndpointName
 
-                Dim result As DialogResult = SingletonHolder0802.Invoke(optionsForm)
+                Dim result As DialogResult = optionsForm.ShowDialog()
 
                 ' The core client is updated only when the text setting differs from its value
                 ' before the dialog.
-                If SharedHolder088.InvokeStatic(SingletonHolder0132.Invoke(App.Configuration), oldText, IntConstants.Value(2308) <> 0) <> 0 Then
-                    InstanceHolder0812.Invoke(_coreClient, SingletonHolder0132.Invoke(App.Configuration))
+                If String.Compare(App.Configuration.CoreEndpointName, oldText, True) <> 0 Then
+                    _coreClient.EndpointName = App.Configuration.CoreEndpointName
                 End If
 
                 ' OrElse stops at the first changed time. A shift change rebuilds the shift
                 ' manager first, because the tag manager is then built from that new instance.
-                If SingletonHolder0552.InvokeStatic(SingletonHolder052.Invoke(App.Configuration), oldTime1) OrElse _
-                   SingletonHolder0552.InvokeStatic(ConfigTimeHolder.Invoke(App.Configuration), oldTime2) OrElse _
-                   SingletonHolder0552.InvokeStatic(SingletonHolder112.Invoke(App.Configuration), oldTime3) Then
-                    _shiftManager = SingletonHolder0752.InvokeStatic(SingletonHolder052.Invoke(App.Configuration), ConfigTimeHolder.Invoke(App.Configuration), SingletonHolder112.Invoke(App.Configuration))
-                    InstanceHolder0652.Invoke(_shiftManager, New ShiftManager.OnShiftChangeDelegate(AddressOf OnShiftChanged))
+                If App.Configuration.Shift1StartTime <> oldTime1 OrElse _
+                   App.Configuration.Shift2StartTime <> oldTime2 OrElse _
+                   App.Configuration.Shift3StartTime <> oldTime3 Then
+                    _shiftManager = ShiftManager.CreateDefaultManager(App.Configuration.Shift1StartTime, App.Configuration.Shift2StartTime, App.Configuration.Shift3StartTime)
+                    AddHandler _shiftManager.OnShiftChange, New ShiftManager.OnShiftChangeDelegate(AddressOf OnShiftChanged)
                     UpdateStatusLabel()
-                    _tagManager = SingletonHolder1032.InvokeStatic(_shiftManager)
-                ElseIf ConfigByteHolder.Invoke(App.Configuration) <> oldByte1 OrElse _
-                       InstanceHolder104.Invoke(App.Configuration) <> oldByte2 OrElse _
-                       InstanceHolder108.Invoke(App.Configuration) <> oldByte3 OrElse _
-                       SingletonHolder0792.Invoke(App.Configuration) <> oldByte4 Then
-                    _tagManager = SingletonHolder1032.InvokeStatic(_shiftManager)
+                    _tagManager = ShiftManager.GetTagManager(_shiftManager)
+                ElseIf App.Configuration.AWC96_MfrCode <> oldByte1 OrElse _
+                       App.Configuration.AWC96_FilterValue <> oldByte2 OrElse _
+                       App.Configuration.AWC96_ProcCode <> oldByte3 OrElse _
+                       App.Configuration.AWC96_PlantCode <> oldByte4 Then
+                    _tagManager = ShiftManager.GetTagManager(_shiftManager)
                 End If
-                If InstanceHolder1153.Invoke(_readerControl) Then
-                    If Not IsFilterEnabled OrElse SharedHolder088.InvokeStatic(InstanceHolder1122.Invoke(_readerControl), ReaderPortHolder.Invoke(App.Configuration), IntConstants.Value(2312) <> 0) <> 0 Then
-                        ReaderCommandHolder.Invoke(_readerControl, IntConstants.Value(2316))
+                If _readerControl.IsConnected Then
+                    If Not IsFilterEnabled OrElse String.Compare(_readerControl.SerialNumber, App.Configuration.RG900_SerialNumber, True) <> 0 Then
+                        _readerControl.Stop(2000)
                     End If
                 End If
                 ' The connected state is read again instead of using Else, so whatever the command
                 ' above changed is seen here.
-                If Not InstanceHolder1153.Invoke(_readerControl) Then
-                    InstanceHolder1373.Invoke(_readerControl, ReaderPortHolder.Invoke(App.Configuration))
-                    ReaderActionHolder.Invoke(_readerControl)
+                If Not _readerControl.IsConnected Then
+                    _readerControl.SerialNumber = App.Configuration.RG900_SerialNumber
+                    _readerControl.Start()
                 End If
 
                 ' This is applied every time the dialog closes, whatever result it returned.
-                InstanceHolder0593.Invoke(_readerControl, SingletonHolder0882.Invoke(App.Configuration))
+                _readerControl.TxPower_dBm = App.Configuration.RG900_TxPower_dBm
 
             Finally
                 ' This runs even when a step above throws.
                 If optionsForm IsNot Nothing Then
-                    InstanceHolder0083.Invoke(optionsForm)
+                    optionsForm.Dispose()
                 End If
             End Try
         End If
     End Sub
     Private Sub OnFormShown(ByVal sender As Object, ByVal e As EventArgs)
-        SingletonHolder020.InvokeStatic(Me)
+        IdleManager.Start(Me)
     End Sub
     ''' <summary>
     ''' RfidRecord must already be set, or reading its warehouse throws a NullReferenceException.
     ''' The tag has the same TDS.EPCEncoding requirement as in SetCurrentTag.
     ''' </summary>
     Private Sub SendTagObservation(ByVal tag As IAWCTag)
-        Dim observation As TagObservation = SingletonHolder0322.InvokeStatic()
-        observation.Timestamp = InstanceHolder081.InvokeStatic()
+        Dim observation As TagObservation = New TagObservation()
+        observation.Timestamp = DateTime.Now
         observation.Warehouse = RfidRecord.WareHouse
         observation.RunNumber = RfidRecord.RunNumber
-        observation.StationName = AddressHolder.Invoke(App.Configuration)
-        observation.ObsType = CType(IntConstants.Value(2320), TagObservation.ObservationType)
-        observation.ReaderId = IntConstants.Value(2324)
-        observation.Antenna = IntConstants.Value(2328)
-        ObservationTagHolder.Invoke(observation, DirectCast(tag, TDS.EPCEncoding))
-        InstanceHolder067.Invoke(_coreClient, observation)
+        observation.StationName = App.Configuration.StationName
+        observation.ObsType = TagObservation.ObservationType.TagWritten
+        observation.ReaderId = 1
+        observation.Antenna = 1
+        observation.Tag = DirectCast(tag, TDS.EPCEncoding)
+        _coreClient.SendTagObservation(observation)
     End Sub
     ''' <summary>
     ''' _shiftManager must exist before this is called.
     ''' </summary>
     Private Sub UpdateStatusLabel()
-        Dim statusLabel As ToolStripStatusLabel = InstanceHolder0622.Invoke(Me)
+        Dim statusLabel As ToolStripStatusLabel = CurrentShiftLabel
         Dim format As String = ResourceStringLookup.GetString(3623)
-        Dim shiftNumber As Integer = InstanceHolder085.Invoke(_shiftManager)
-        InstanceHolder0743.Invoke(statusLabel, InstanceHolder095.InvokeStatic(format, InstanceHolder054.InvokeStatic(shiftNumber), CObj(InstanceHolder0712.Invoke(_shiftManager))))
+        Dim shiftNumber As Integer = _shiftManager.CurrentShift
+        statusLabel.Text = String.Format(format, CStr(shiftNumber), CObj(_shiftManager.CurrentShiftStart))
 
     End Sub
 End Class

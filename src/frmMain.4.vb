@@ -1,9 +1,9 @@
-Imports RenleTro.CabineTRACK.CWS.Comm
-Imports RenleTro.Logger
-Imports RenleTro.RFID.ThingMagic
-Imports RenleTro.Windows.Forms
-Imports RenleTro.Web
-Imports RenleTro.CabineTRACK.AWC
+Imports NorthernApex.CabineTRACK.CWS.Comm
+Imports NorthernApex.Logger
+Imports NorthernApex.RFID.ThingMagic
+Imports NorthernApex.Windows.Forms
+Imports NorthernApex.Web
+Imports NorthernApex.CabineTRACK.AWC
 
 Partial Public Class frmMain
     Inherits System.Windows.Forms.Form
@@ -20,17 +20,17 @@ Partial Public Class frmMain
         Dim versionLabel As Label = Nothing
         Dim writeEPC As Button = Nothing
 
-        ' Only LoggedIn binds the device labels and write button; any mode other than LoggedOut
-        ' and LoggedIn leaves the form untouched.
+        ' Only TagInitialization binds the device labels and write button; any mode other than Idle
+        ' and TagInitialization leaves the form untouched.
         Select Case _runMode
-            Case RunModes.LoggedOut
+            Case RunModes.Idle
 
-            Case RunModes.LoggedIn
+            Case RunModes.TagInitialization
 
-                serialLabel = deviceSerial
-                modelLabel = deviceModel
-                versionLabel = deviceVersion
-                writeEPC = actionWriteEPC
+                serialLabel = NextTagIdValueLabel
+                modelLabel = MessageValueLabel
+                versionLabel = CountStatusLabel
+                writeEPC = WriteTagButton
 
             Case Else
                 Return
@@ -40,7 +40,7 @@ Partial Public Class frmMain
         ' serial label without an exception.
         Dim writeEPCEnabled As Boolean = False
         Try
-            Dim tag As IAWCTag = _tagManager.GetSelectedTag
+            Dim tag As IAWCTag = _tagManager.CurrentTag
 
             If Not tag Is Nothing Then
                 Dim newEPC As String = tag.EPC
@@ -127,7 +127,7 @@ Partial Public Class frmMain
                 UpdateStatusText()
             End If
         Catch ex As Exception
-            LogMgr.Log(LogLevel.Error, "Error OnConnectionStatus {0}", ex)
+            Logger.Log(LogLevel.Error, "Error OnConnectionStatus {0}", ex)
         End Try
     End Sub
 
@@ -140,7 +140,7 @@ Partial Public Class frmMain
                 UpdateStatusText()
             End If
         Catch ex As Exception
-            LogMgr.Log(LogLevel.Error, "Error OnTagObservationSent {0}", ex)
+            Logger.Log(LogLevel.Error, "Error OnTagObservationSent {0}", ex)
         End Try
     End Sub
 
@@ -153,7 +153,7 @@ Partial Public Class frmMain
                 UpdateStatusText()
             End If
         Catch ex As Exception
-            LogMgr.Log(LogLevel.Error, "Error OnTagObservationStored {0}", ex)
+            Logger.Log(LogLevel.Error, "Error OnTagObservationStored {0}", ex)
         End Try
     End Sub
 
@@ -173,7 +173,7 @@ Partial Public Class frmMain
                 SetRunModeControls()
             End If
         Catch ex As Exception
-            LogMgr.Log(LogLevel.Error, "Error OnStatusChange {0}", ex.Message)
+            Logger.Log(LogLevel.Error, "Error OnStatusChange {0}", ex.Message)
         End Try
     End Sub
 
@@ -186,7 +186,7 @@ Partial Public Class frmMain
                 HandleFormLoad()
             End If
         Catch ex As Exception
-            LogMgr.Log(LogLevel.Error, "Error OnStatusChange {0}", ex.Message)
+            Logger.Log(LogLevel.Error, "Error OnStatusChange {0}", ex.Message)
         End Try
     End Sub
 
@@ -197,7 +197,7 @@ Partial Public Class frmMain
                             client, readerInfo)
             End If
         Catch ex As Exception
-            LogMgr.Log(LogLevel.Error, "Error OnStatusChange {0}", ex.Message)
+            Logger.Log(LogLevel.Error, "Error OnStatusChange {0}", ex.Message)
         End Try
     End Sub
 
@@ -207,18 +207,18 @@ Partial Public Class frmMain
                 BeginInvoke(New M5eControl.RFIDTagsReadDelegate(AddressOf OnRfidTagsRead), client, tags)
             Else
 
-                ' Tags read while logged out are dropped, as are reads in any mode other than
-                ' LoggedIn.
+                ' Tags read while idle are dropped, as are reads in any mode other than
+                ' ReadTags.
                 Select Case _runMode
-                    Case RunModes.LoggedOut
+                    Case RunModes.Idle
                         Return
-                    Case RunModes.LoggedIn
+                    Case RunModes.ReadTags
                         AddTagsToList(tags)
                 End Select
 
             End If
         Catch ex As Exception
-            LogMgr.Log(LogLevel.Error, "Error OnTagsRead {0}", ex.Message)
+            Logger.Log(LogLevel.Error, "Error OnTagsRead {0}", ex.Message)
         End Try
     End Sub
 
@@ -228,10 +228,10 @@ Partial Public Class frmMain
                 BeginInvoke(New M5eControl.TagWriteResponseDelegate(AddressOf OnTagWriteResponse), client, status)
             Else
 
-                ' A write result is applied only in LoggedIn mode while IsActive is set; any other
+                ' A write result is applied only in TagInitialization mode while IsActive is set; any other
                 ' response is discarded.
                 Select Case _runMode
-                    Case RunModes.LoggedIn
+                    Case RunModes.TagInitialization
                         If IsActive Then
                             HandleWriteTagResult(status)
                         End If
@@ -240,7 +240,7 @@ Partial Public Class frmMain
             End If
 
         Catch ex As Exception
-            LogMgr.Log(LogLevel.Error, "Error OnTagWriteResponse {0}", ex.Message)
+            Logger.Log(LogLevel.Error, "Error OnTagWriteResponse {0}", ex.Message)
         End Try
     End Sub
 

@@ -1,12 +1,12 @@
-Imports RenleTro
-Imports RenleTro.CabineTRACK
-Imports RenleTro.CabineTRACK.CWS
-Imports RenleTro.CabineTRACK.CWS.Comm
-Imports RenleTro.CabineTRACK.AWC
-Imports RenleTro.Logger
-Imports RenleTro.RFID.EPCglobal
-Imports RenleTro.RFID.EPCglobal.TDS
-Imports RenleTro.RFID.ThingMagic.C1G2
+Imports NorthernApex
+Imports NorthernApex.CabineTRACK
+Imports NorthernApex.CabineTRACK.CWS
+Imports NorthernApex.CabineTRACK.CWS.Comm
+Imports NorthernApex.CabineTRACK.AWC
+Imports NorthernApex.Logger
+Imports NorthernApex.RFID.EPCglobal
+Imports NorthernApex.RFID.EPCglobal.TDS
+Imports NorthernApex.RFID.ThingMagic.C1G2
 
 Partial Public Class frmMain
 	Inherits Form
@@ -29,7 +29,7 @@ Partial Public Class frmMain
 
 		Catch ex As Exception
 			' Log the error
-			Logger.Write(LogLevel.Error, "KillTagResponse Error: ", ex.Message)
+			Logger.Log(LogLevel.Error, "KillTagResponse Error: ", ex.Message)
 		End Try
 
 	End Sub
@@ -78,7 +78,7 @@ Partial Public Class frmMain
 			Dim epc As String = tag.EPCData.ToString()
 
 			' Check for existing item
-			Dim listItems() As ListViewItem = lvTags.Items.Find(epc, False)
+			Dim listItems() As ListViewItem = InventoryListView.Items.Find(epc, False)
 			Dim lvi As ListViewItem
 
 			' Update existing item
@@ -110,11 +110,11 @@ Partial Public Class frmMain
 				lvi.BackColor = Color.White
 				lvi.Tag = DateTime.Now
 				lvi.UseItemStyleForSubItems = True
-				lvTags.Items.Add(lvi)
+				InventoryListView.Items.Add(lvi)
 
 				' Only new items are counted, so repeat reads never change the total.
 				LimitCount += 1
-				lblTotalTagsInList.Text = LimitCount.ToString()
+				CountLabel.Text = LimitCount.ToString()
 
 			End If
 
@@ -128,7 +128,7 @@ Partial Public Class frmMain
 
 		SuspendLayout()
 
-		For Each lvi As ListViewItem In lvTags.Items
+		For Each lvi As ListViewItem In InventoryListView.Items
 
 			' Get the tag
 			If lvi.Tag Is Nothing Then Continue For
@@ -187,9 +187,9 @@ Partial Public Class frmMain
 
 		If statusImageIndex > -1 Then lbl = lbl & String.Format("CABINETRACK_SITE_INDEX", statusImageIndex)
 
-		lblClientStatus.Text = lbl
-		lblClientStatus.BackColor = If(ena, Color.LightGreen, Color.White)
-		lblClientStatus.ForeColor = If(ena, Color.Black, Color.Gray)
+		HostStatusLabel.Text = lbl
+		HostStatusLabel.BackColor = If(ena, Color.LightGreen, Color.White)
+		HostStatusLabel.ForeColor = If(ena, Color.Black, Color.Gray)
 
 	End Sub
 
@@ -202,16 +202,16 @@ Partial Public Class frmMain
 		IsActive = active
 
 		If IsActive Then
-			Dim scanButton As Button = btnScan
+			Dim scanButton As Button = TagInitStartStopButton
 			Dim text As String
-			If Not btnScan.Enabled Then
+			If Not TagInitStartStopButton.Enabled Then
 				text = ""
 			Else
 				text = ""
 			End If
 			scanButton.Text = text
-		ElseIf btnScan.Text.Trim() = "" Then
-			btnScan.Focus()
+		ElseIf TagInitStartStopButton.Text.Trim() = "" Then
+			TagInitStartStopButton.Focus()
 		End If
 
 		Cursor = If(IsActive, Cursors.WaitCursor, Cursors.Default)
@@ -227,38 +227,85 @@ Partial Public Class frmMain
 			statusText = _readerControl.StatusText
 		End If
 
-		lblReaderStatus.Text = String.Format("", statusText)
-		lblReaderStatus.BackColor = If(ena, Color.LightGreen, Color.White)
-		lblReaderStatus.ForeColor = If(ena, Color.Black, Color.Gray)
+		Rg900StatusLabel.Text = String.Format("", statusText)
+		Rg900StatusLabel.BackColor = If(ena, Color.LightGreen, Color.White)
+		Rg900StatusLabel.ForeColor = If(ena, Color.Black, Color.Gray)
 	End Sub
 
 	Private Sub HandleFormLoad()
+		UpdateReaderStatus()
 	End Sub
 
 	Protected Sub SaveWindowState()
 		' Set the coords for the screen
 		If WindowState = FormWindowState.Normal Then
 
-			App.Configuration.WindowUpperLeft = Location
+			App.Configuration.Location = Location
 
 		Else
 
 			' When the window is maximized or minimized, Location is not its normal position, so
 			' the restore bounds are saved instead.
 			Dim restoreRect As Rectangle = RestoreBounds
-			App.Configuration.WindowUpperLeft = restoreRect.Location
+			App.Configuration.Location = restoreRect.Location
 		End If
 
 		App.Configuration.WindowState = WindowState
-		App.Configuration.Save()
+		App.Configuration.Write()
 	End Sub
 
 	Protected Sub RestoreWindowState()
 		' Restore the size and location if possible
-		Dim pt As Point = App.Configuration.WindowUpperLeft
+		Dim pt As Point = App.Configuration.Location
 		' A saved point of 0,0 counts as empty and leaves the default placement.
 		If Not pt.IsEmpty Then Location = pt
 		Size = App.Configuration.WindowSize
+	End Sub
+
+
+	' The last validation failure that the form validator reported
+	Private validEx As Exception
+
+	Private Sub frmMain_FormValidatorSet(sender As Object, ctrl As Control, valid As Boolean, ex As Exception)
+		validEx = ex
+	End Sub
+
+	''' <summary>
+	''' Mode buttons and the run number are open only while idle; a start/stop button only with a
+	''' reader, and only for its own mode.
+	''' </summary>
+	Private Sub UpdateControls()
+		Dim idle As Boolean = (_runMode = RunModes.Idle)
+		MenuInitTagButton.Enabled = idle
+		MenuReadTagButton.Enabled = idle
+		RunNumberTextBox.Enabled = idle
+		TagInitStartStopButton.Enabled = IsFilterEnabled AndAlso (idle OrElse _runMode = RunModes.TagInitialization)
+		ReadTagsStartStopButton.Enabled = IsFilterEnabled AndAlso (idle OrElse _runMode = RunModes.ReadTags)
+	End Sub
+
+	' No mode can start before the reader is connected.
+	Private Sub DisableRunModes()
+		TagInitStartStopButton.Enabled = False
+		ReadTagsStartStopButton.Enabled = False
+	End Sub
+
+	' A lost reader ends the running mode.
+	Private Sub DeviceDisconnectedSafe()
+		If Not IsFilterEnabled AndAlso _runMode <> RunModes.Idle Then
+			SetScanning(False)
+			InventoryColorUpdateTimer.Enabled = False
+			SetRunMode(RunModes.Idle)
+		End If
+		UpdateControls()
+	End Sub
+
+	' This station has no GPIO controller fitted; the calls only log.
+	Private Sub GPIO_Start()
+		Logger.Log(LogLevel.Info, "GPIO controller: none fitted")
+	End Sub
+
+	Private Sub GPIO_Stop()
+		Logger.Log(LogLevel.Info, "GPIO controller released")
 	End Sub
 
 End Class

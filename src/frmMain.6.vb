@@ -78,8 +78,8 @@ Partial Public Class frmMain
 
   Private Sub SelectButton(ByVal selectBtn As Button)
 
-    btnReadAllTags.BackColor = SystemColors.Control
-    btnRecode.BackColor = SystemColors.Control
+    MenuInitTagButton.BackColor = SystemColors.Control
+    MenuReadTagButton.BackColor = SystemColors.Control
 
     If selectBtn IsNot Nothing Then
       selectBtn.BackColor = Color.LawnGreen
@@ -88,11 +88,11 @@ Partial Public Class frmMain
         ' The tab is matched by button text, ignoring case. A button whose text matches neither
         ' highlights without changing tab.
         Select Case LCase(selectBtn.Text)
-          Case LCase(btnReadAllTags.Text)
-            tabModes.SelectedIndex = 0
+          Case LCase(MenuInitTagButton.Text)
+            ModesTabControl.SelectedIndex = 0
 
-          Case LCase(btnRecode.Text)
-            tabModes.SelectedIndex = 1
+          Case LCase(MenuReadTagButton.Text)
+            ModesTabControl.SelectedIndex = 1
         End Select
         LastButton = selectBtn
       End If
@@ -101,9 +101,9 @@ Partial Public Class frmMain
 
   Private Sub ApplyInitialState(ByVal sender As Object, ByVal e As EventArgs)
 
-    btnRepairFinish.Visible = False
-    lblOptionTitle.BackColor = SystemColors.Control
-    lblOptionTitle.ForeColor = SystemColors.ControlText
+    WriteTagButton.Visible = False
+    FourthLabel.BackColor = SystemColors.Control
+    FourthLabel.ForeColor = SystemColors.ControlText
   End Sub
 
 
