@@ -74,7 +74,6 @@ Namespace NorthernApex.CabineTRACK.CWS.Comm
         Private mSendEnabled As Boolean
         Private mLookupEnabled As Boolean
         Private mClientEnabled As Boolean
-        Private mReaderEnabled As Boolean
 
         Private Sub New(ByVal cabinetId As String, ByVal endpointName As String, ByVal allowOffline As Boolean)
             mCabinetId = cabinetId
@@ -98,10 +97,12 @@ Namespace NorthernApex.CabineTRACK.CWS.Comm
             client.mClientEnabled = enableStatus
         End Sub
 
+        ''' <summary>
+        ''' The station's mode decides whether the client's own controls are open; the stand-in has
+        ''' none, so only the lookup flag is kept.
+        ''' </summary>
         Public Sub UpdateEnabledState(ByVal clientEnabled As Boolean, ByVal lookupEnabled As Boolean, ByVal readerEnabled As Boolean)
-            mClientEnabled = clientEnabled
             mLookupEnabled = lookupEnabled
-            mReaderEnabled = readerEnabled
         End Sub
 
         ''' <summary>
