@@ -38,7 +38,7 @@ Public Class Scratch
     ''' A blank tag (its EPC is not AWC coded) with the TID that ends in the number given.
     ''' </summary>
     Public Shared Function BlankTag(ByVal number As Integer) As String
-        Return String.Format("E28011700000020A{0:X8},300000000000000000{0:X6},0000000000000000", number)
+        Return String.Format("E2801170{0:X8}0000020A,300000000000000000{0:X6},0000000000000000", number)
     End Function
 
     ''' <summary>
