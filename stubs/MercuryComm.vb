@@ -23,6 +23,7 @@ Namespace NorthernApex.RFID.ThingMagic
         Private mLastErrorCode As Integer
         Private mReaderInformation As ReaderInformation
         Private mRegion As RegionCodes = RegionCodes.NorthAmerica
+        ' The read and write power last set, in hundredths of a dBm
         Private mReadTxPower As UShort
         Private mWriteTxPower As UShort
         Private ReadOnly mBuffer As New List(Of RFIDTag)
@@ -57,21 +58,6 @@ Namespace NorthernApex.RFID.ThingMagic
         End Property
 
         Public ReadOnly Property MaxTxPower_dBm As Double = 30.0
-
-        ''' <summary>
-        ''' The read and write power last set, in hundredths of a dBm.
-        ''' </summary>
-        Public ReadOnly Property ReadTxPower As UShort
-            Get
-                Return mReadTxPower
-            End Get
-        End Property
-
-        Public ReadOnly Property WriteTxPower As UShort
-            Get
-                Return mWriteTxPower
-            End Get
-        End Property
 
         Private ReadOnly Property FilePath As String
             Get
