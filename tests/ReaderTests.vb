@@ -88,6 +88,18 @@ Public Class ReaderTests
     End Sub
 
     <Test>
+    Public Sub RewriteKeepsTheTagsOwnFieldsAndFindsTheReader()
+        StartReader()
+        Dim coded As New AWC96 With {.ItemNumber = "111", .SerialNumber = 7, .Shift = 2, .OriginCode = 3}
+        Scratch.WriteField(Name, "E28011700000000700000000," & coded.ToString() & ",0000000000000000")
+        Reader.StartReWriteTag(5000, New AWC96 With {.ItemNumber = "222", .SerialNumber = 1, .Shift = 1})
+        Assert.That(Take(Writes).Success, [Is].True)
+        Dim written As AWC96 = DirectCast(EPCEncoding.FromHex(Scratch.ReadField(Name).Single().Split(","c)(1)), AWC96)
+        Assert.That({written.ItemNumber, CStr(written.SerialNumber), CStr(written.Shift), CStr(written.OriginCode)}, [Is].EqualTo({"222", "7", "2", "3"}))
+        Assert.That({M5eControl.DetectReader(Name), M5eControl.DetectReader("NoSuchReader")}, [Is].EqualTo({True, False}))
+    End Sub
+
+    <Test>
     Public Sub WriteRefusesAnEmptyCrowdedOrCodedField()
         StartReader()
         Dim tag As New AWC96 With {.ItemNumber = "204518", .SerialNumber = 2}
