@@ -79,7 +79,7 @@ Partial Class frmMain
 
         TagInitializingTabPage = New TabPage("Tag Initialization")
         TagInitializingTabPage.Controls.Add(LayoutPanel)
-        ReadTagsTabPage = New TabPage("Read Tags")
+        ReadTagsTabPage = New TabPage("Read Tags") With {.Size = New Size(602, 422)}
         ReadTagsTabPage.Controls.AddRange(New Control() {InventoryListView, ReadTagsStartStopButton, ClearInventoryButton, ReadTagCountLabel, CountLabel})
         ModesTabControl = New TabControl() With {.Location = New Point(160, 10), .Size = New Size(610, 470),
                                                  .Anchor = AnchorStyles.Top Or AnchorStyles.Bottom Or AnchorStyles.Left Or AnchorStyles.Right}

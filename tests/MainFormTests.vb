@@ -147,6 +147,8 @@ Public Class MainFormTests
         StartStation()
         mForm.MenuReadTagButton.PerformClick()
         Assert.That(mForm.ModesTabControl.SelectedTab, [Is].SameAs(mForm.ReadTagsTabPage))
+        Assert.That({mForm.ReadTagsStartStopButton, mForm.ClearInventoryButton, mForm.CountLabel}.All(Function(c) mForm.ReadTagsTabPage.ClientRectangle.Contains(c.Bounds)), [Is].True,
+                    "Start / Stop, Clear and the count lie inside the page")
         mForm.ReadTagsStartStopButton.PerformClick()
         Assert.That(Scratch.WaitFor(Function() mForm.InventoryListView.Items.Count = 2 AndAlso
                                         mForm.InventoryListView.Items.Cast(Of ListViewItem).All(Function(item) CInt(item.SubItems(2).Text) >= 2)), [Is].True)
