@@ -61,8 +61,16 @@ Public Class MainFormTests
         mForm.ValidateChildren()
     End Sub
 
+    ''' <summary>
+    ''' The EPC of the tag in the field; while the reader is saving the field, a text that no label shows.
+    ''' </summary>
     Private Function FieldEpc() As String
-        Return Scratch.ReadField("M5E001")(0).Split(","c)(1)
+        Try
+            Dim fields As String() = Scratch.ReadField("M5E001")(0).Split(","c)
+            Return If(fields.Length = 3, fields(1), "(field being saved)")
+        Catch ex As Exception When TypeOf ex Is IndexOutOfRangeException OrElse TypeOf ex Is IOException
+            Return "(field being saved)"
+        End Try
     End Function
 
     Private Function Observations() As String()
@@ -78,8 +86,12 @@ Public Class MainFormTests
     ''' Writes the tag in the field and waits until the program reports it written.
     ''' </summary>
     Private Function NextTagWritten() As AWC96
-        Assert.That(Scratch.WaitFor(Function() mForm.LastTagIdValueLabel.Text = FieldEpc()), [Is].True, "the tag is written and verified")
-        Return DirectCast(EPCEncoding.FromHex(FieldEpc()), AWC96)
+        Dim written As String = Nothing
+        Assert.That(Scratch.WaitFor(Function()
+                                        written = mForm.LastTagIdValueLabel.Text
+                                        Return written = FieldEpc()
+                                    End Function), [Is].True, "the tag is written and verified")
+        Return DirectCast(EPCEncoding.FromHex(written), AWC96)
     End Function
 
     <Test>
@@ -134,11 +146,11 @@ Public Class MainFormTests
         EnterRun("100234")
         Directory.Move(Core, Core & ".away")
         mForm.TagInitStartStopButton.PerformClick()
-        NextTagWritten()
+        Dim tag As AWC96 = NextTagWritten()
         Assert.That(Scratch.WaitFor(Function() mForm.HostStatusLabel.BackColor <> Color.LightGreen), [Is].True, "the host status shows the server away")
         Directory.Move(Core & ".away", Core)
         Assert.That(Scratch.WaitFor(Function() Observations().Length = 1), [Is].True, "the stored observation is sent")
-        Assert.That(Observations()(0), Does.Contain("100234").And.Contain(FieldEpc()))
+        Assert.That(Observations()(0), Does.Contain("100234").And.Contain(tag.ToString()))
     End Sub
 
     <Test>
