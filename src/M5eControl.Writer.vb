@@ -346,6 +346,7 @@ Partial Public Class M5eControl
                     .TestingCode = AWCTag.TestingCode
                     .SerialNumber = AWCTag.SerialNumber
                 End With
+                Words = NewTag.Words
             End If
 
             If Not mMercuryComm.WriteTagData(1000, C1G2.MemoryBank.EPC, 2, Words) Then
@@ -404,6 +405,7 @@ Partial Public Class M5eControl
             ' The read power is raised to the reader's maximum for the kill command.
             mMercuryComm.SetReadTxPower(CUShort(mMercuryComm.MaxTxPower_dBm * 100))
             If Not mMercuryComm.KillTag(1000, Filter) Then
+                mMercuryComm.SetReadTxPower(CUShort(mTxPower_dBm * 100))
                 FailedMsg = "Unable to kill tag - error " & Hex(mMercuryComm.LastErrorCode)
                 Return False
             End If

@@ -422,12 +422,16 @@ Partial Public Class M5eControl
                     WaitEvent = System.Threading.WaitHandle.WaitAny(WaitHandles, mWakeupInterval, False)
                     Select Case WaitEvent
                         ' The queue handle wakes the loop only so the next pass drains the queue.
-                        Case 0, 1, 4
+                        Case 0, 1
                             'Nothing to do
                         Case 2
                             HandleTagWrite()
                         Case 3
                             HandleRecodeTags()
+                        Case 4
+                            ' No finish-recode pass is made here, so the event is reset; left set, it
+                            ' would win every wait and starve the kill and poll work.
+                            Dim FinishReset As Boolean = mFinishRecodeTagEvent.Reset()
                         Case 5
                             Dim FailedMsg As String = Nothing
                             Dim KilledTag As EPCEncoding = Nothing
@@ -565,6 +569,7 @@ Partial Public Class M5eControl
                 Dim PollReset As Boolean = mPollReaderEvent.Reset()
                 Dim WriteTimeoutReset As Boolean = mWriteTagEvent.Reset()
                 Dim RecodeTimeoutReset As Boolean = mRecodeTagEvent.Reset()
+                Dim FinishTimeoutReset As Boolean = mFinishRecodeTagEvent.Reset()
                 SetState(CtrlState.Idle)
                 ' Subscribers learn of the timeout only after polling, writing and recoding have
                 ' been stopped.
@@ -618,6 +623,7 @@ Partial Public Class M5eControl
             RaiseEvent ConnectionStatusChanged(True)
             RaiseEvent ReaderInformationChange(Me, mMercuryComm.ReaderInformation)
             mIsIdle = True
+            SetState(CtrlState.Idle)
         Else
             ' A failed setup disconnects, so the next pass retries the whole connect.
             Dim Result As Integer = DisconnectFromReader()

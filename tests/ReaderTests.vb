@@ -18,10 +18,12 @@ Public Class ReaderTests
     Private Timeouts As BlockingCollection(Of DateTime)
 
     ''' <summary>
-    ''' Starts the reader named after the test on an empty field and waits until it is connected.
+    ''' Starts the reader named after the test (the settings' reader, or the controller given) on an
+    ''' empty field and waits until it is connected.
     ''' </summary>
-    Private Sub StartReader()
+    Private Sub StartReader(Optional ByVal control As M5eControl = Nothing)
         Name = TestContext.CurrentContext.Test.MethodName
+        If control IsNot Nothing Then control.SerialNumber = Name
         Scratch.WriteField(Name)
         App.Configuration.RG900_SerialNumber = Name
         Writes = New BlockingCollection(Of WriteTagRecord)
@@ -30,7 +32,7 @@ Public Class ReaderTests
         Reads = New BlockingCollection(Of List(Of RFIDTag))
         Timeouts = New BlockingCollection(Of DateTime)
         Dim connected As New ManualResetEvent(False)
-        Reader = M5eControl.CreateReader()
+        Reader = If(control, M5eControl.CreateReader())
         AddHandler Reader.ConnectionStatusChanged, Sub(isConnected) If isConnected Then connected.Set()
         AddHandler Reader.TagWriteResponse, Sub(sender, record) Writes.Add(record)
         AddHandler Reader.RecodeResponse, Sub(sender, ok, record, message) Recodes.Add((ok, record, message))
@@ -80,6 +82,7 @@ Public Class ReaderTests
     <Test>
     Public Sub WriteCodesTheOneBlankTag()
         StartReader()
+        Assert.That(SpinWait.SpinUntil(Function() Reader.StatusText = M5eControl.CtrlState.Idle.ToString(), 5000), "Connected, the reader is idle")
         Dim tag As New AWC96 With {.ItemNumber = "204518", .SerialNumber = 1}
         Dim record As WriteTagRecord = WriteOnce(tag, Scratch.BlankTag(1))
         Assert.That(record.Success, record.FailureMsg)
@@ -176,6 +179,27 @@ Public Class ReaderTests
         Assert.That(Reader.StopReadTagWithWait(), [Is].True)
         Drain(Reads)
         Assert.That(Reads.TryTake(Nothing, 700), [Is].False, "The poll went on after the stop")
+    End Sub
+
+    ''' <summary>
+    ''' Queues a finish-recode request, which only a derived controller can do.
+    ''' </summary>
+    Private Class FinishingReader
+        Inherits M5eControl
+        Public Sub StartFinishRecode()
+            mProcessTimeOut_ms = 60000
+            mEventQueue.Enqueue(New CtrlEvent(CtrlEventId.FinishRecodeStart, New FinishTagRequest(1, False, False, False)))
+        End Sub
+    End Class
+
+    <Test>
+    Public Sub FinishRecodeLeavesThePollItsTurn()
+        Dim finishing As New FinishingReader()
+        StartReader(finishing)
+        Scratch.WriteField(Name, Scratch.BlankTag(1))
+        finishing.StartFinishRecode()
+        Reader.StartReadTag(Timeout.Infinite)
+        Assert.That(Take(Reads).Single().TagId, [Is].EqualTo(Scratch.BlankTag(1).Split(","c)(0)))
     End Sub
 
     <Test>
