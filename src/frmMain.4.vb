@@ -20,11 +20,11 @@ Partial Public Class frmMain
         Dim versionLabel As Label = Nothing
         Dim writeEPC As Button = Nothing
 
-        ' Only TagInitialization binds the device labels and write button; any mode other than Idle
-        ' and TagInitialization leaves the form untouched.
+        ' Only TagInitialization binds the device labels and write button; any other mode, Idle
+        ' included, leaves the form untouched.
         Select Case _runMode
             Case RunModes.Idle
-
+                Return
             Case RunModes.TagInitialization
 
                 serialLabel = NextTagIdValueLabel
@@ -51,11 +51,10 @@ Partial Public Class frmMain
 
                 serialLabel.Text = newEPC
                 writeEPCEnabled = True
-
+                modelLabel.Text = Nothing
             Else
                 modelLabel.Text = "No tags available"
             End If
-            modelLabel.Text = Nothing
             modelLabel.ForeColor = Color.Black
 
         Catch ex As Exception
@@ -107,6 +106,7 @@ Partial Public Class frmMain
                 End If
             End If
         Catch ex As Exception
+            Logger.Log(LogLevel.Error, "Error OnShiftChanged {0}", ex)
         End Try
 
     End Sub
