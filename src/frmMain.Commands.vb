@@ -15,7 +15,7 @@ Partial Public Class frmMain
     ''' Nothing happens unless the run mode matches one value. The mode is switched before the extra
     ''' full-stop steps, and the final call runs in both cases.
     ''' </summary>
-    Private Sub SetReaderMode(ByVal fullStop As Boolean)
+    Private Sub StopTagInitialization(ByVal fullStop As Boolean)
         If _runMode = RunModes.TagInitialization Then
             NextTagIdValueLabel.Text = Nothing
             SetScanning(False)
@@ -37,7 +37,7 @@ Partial Public Class frmMain
     ''' The tag is stored before the write starts. IsStarted picks between the two reader calls. The
     ''' tag must also be a TDS.EPCEncoding, or DirectCast throws.
     ''' </summary>
-    Private Sub SetCurrentTag(ByVal tag As IAWCTag)
+    Private Sub StartWritingTag(ByVal tag As IAWCTag)
         SetScanning(True)
 
         CurrentTag = tag
@@ -63,7 +63,7 @@ Partial Public Class frmMain
             ' The tag is cleared so the refresh that follows does not treat the written tag as
             ' still pending.
             CurrentTag = Nothing
-            RefreshTagReading()
+            ShowNextTag()
             CountStatusLabel.BackColor = Color.Yellow
             FlashCountTimer.Enabled = False
         Else
@@ -87,7 +87,7 @@ Partial Public Class frmMain
 
                     End If
 
-                    RefreshTagReading()
+                    ShowNextTag()
                 Case WriteTagRecord.TagError.None
                     ResultValueLabel.Text = record.FailureMsg
                     ResultValueLabel.ForeColor = Color.Green
@@ -104,34 +104,34 @@ Partial Public Class frmMain
             result = MessageBox.Show(ResourceStringLookup.GetString(3503), ResourceStringLookup.GetString(3598), MessageBoxButtons.YesNo, MessageBoxIcon.Question)
             ' Any result other than the two compared here leaves the display unrefreshed.
             If result = DialogResult.Yes Then
-                RefreshTagDisplay()
+                WriteNextTag()
             ElseIf result = DialogResult.No Then
                 SetScanning(False)
-                SetReaderMode(True)
+                StopTagInitialization(True)
 
             End If
         Else
-            RefreshTagDisplay()
+            WriteNextTag()
         End If
     End Sub
-    Private Sub OnIdleTick(ByVal sender As Object, ByVal e As EventArgs)
-        ' Each tick is ignored while the filter is disabled.
-        If IsFilterEnabled Then
+    Private Sub OnReadTagsStartStopClick(ByVal sender As Object, ByVal e As EventArgs)
+        ' Clicks are ignored while the reader is disabled.
+        If IsReaderEnabled Then
             Select Case _runMode
                 Case RunModes.Idle
 
-                    ProcessIdleState2()
+                    StartReadingTags()
                 Case RunModes.TagInitialization
                     ReadTagsStartStopButton.Enabled = False
                     Exit Select
                 Case RunModes.ReadTags
 
-                    ProcessReadTags()
+                    StopReadingTags()
             End Select
         End If
     End Sub
 
-    Private Sub OnRefreshTimerStart(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub OnClearInventoryClick(ByVal sender As Object, ByVal e As EventArgs)
         InventoryListView.Items.Clear()
         ' The limit is reset to a fixed value on every timer start, discarding any earlier limit.
         LimitCount = 0
@@ -139,17 +139,16 @@ Partial Public Class frmMain
 
     End Sub
 
-    Private Sub ProcessIdleState2()
-        ' Only the zero value of RunModes starts this sequence; any other mode leaves the reader
-        ' untouched.
-        If _runMode = 0 Then
+    Private Sub StartReadingTags()
+        ' Only Idle starts reading; any other mode leaves the reader untouched.
+        If _runMode = RunModes.Idle Then
             SetRunMode(RunModes.ReadTags)
             InventoryColorUpdateTimer.Interval = 1000
             InventoryColorUpdateTimer.Enabled = True
             _readerControl.StartReadTag(System.Threading.Timeout.Infinite)
         End If
     End Sub
-    Private Sub ProcessReadTags()
+    Private Sub StopReadingTags()
         If _runMode = RunModes.ReadTags Then
             InventoryColorUpdateTimer.Enabled = False
 
@@ -159,16 +158,16 @@ Partial Public Class frmMain
     End Sub
 
 
-    Private Sub OnShowStatusClick(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub OnInventoryColorUpdateTick(ByVal sender As Object, ByVal e As EventArgs)
         UpdateTagAges()
     End Sub
 
-    Private Sub OnMenuDropDownOpening(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub OnMenuButtonClick(ByVal sender As Object, ByVal e As EventArgs)
         MenuContextStrip.Show(MenuButton.PointToScreen(New Point(0, 0)), ToolStripDropDownDirection.AboveRight)
     End Sub
 
 
-    Private Sub OnFormLoad(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub OnOptionsMenuItemClick(ByVal sender As Object, ByVal e As EventArgs)
 
 
         ' The options dialog opens only after the configured password is accepted.
@@ -202,7 +201,7 @@ Partial Public Class frmMain
                    App.Configuration.Shift3StartTime <> oldTime3 Then
                     _shiftManager = ShiftManager.CreateDefaultManager(App.Configuration.Shift1StartTime, App.Configuration.Shift2StartTime, App.Configuration.Shift3StartTime)
                     AddHandler _shiftManager.OnShiftChange, New ShiftManager.OnShiftChangeDelegate(AddressOf OnShiftChanged)
-                    UpdateStatusLabel()
+                    UpdateShiftLabel()
                     _tagManager = ShiftManager.GetTagManager(_shiftManager)
                 ElseIf App.Configuration.AWC96_MfrCode <> oldByte1 OrElse _
                        App.Configuration.AWC96_FilterValue <> oldByte2 OrElse _
@@ -211,7 +210,7 @@ Partial Public Class frmMain
                     _tagManager = ShiftManager.GetTagManager(_shiftManager)
                 End If
                 If _readerControl.IsConnected Then
-                    If Not IsFilterEnabled OrElse String.Compare(_readerControl.SerialNumber, App.Configuration.RG900_SerialNumber, True) <> 0 Then
+                    If Not IsReaderEnabled OrElse String.Compare(_readerControl.SerialNumber, App.Configuration.RG900_SerialNumber, True) <> 0 Then
                         _readerControl.Stop(2000)
                     End If
                 End If
@@ -238,7 +237,7 @@ Partial Public Class frmMain
     End Sub
     ''' <summary>
     ''' RfidRecord must already be set, or reading its warehouse throws a NullReferenceException.
-    ''' The tag has the same TDS.EPCEncoding requirement as in SetCurrentTag.
+    ''' The tag has the same TDS.EPCEncoding requirement as in StartWritingTag.
     ''' </summary>
     Private Sub SendTagObservation(ByVal tag As IAWCTag)
         Dim observation As TagObservation = New TagObservation()
@@ -255,7 +254,7 @@ Partial Public Class frmMain
     ''' <summary>
     ''' _shiftManager must exist before this is called.
     ''' </summary>
-    Private Sub UpdateStatusLabel()
+    Private Sub UpdateShiftLabel()
         Dim statusLabel As ToolStripStatusLabel = CurrentShiftLabel
         Dim format As String = ResourceStringLookup.GetString(3623)
         Dim shiftNumber As Integer = _shiftManager.CurrentShift

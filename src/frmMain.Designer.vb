@@ -89,15 +89,15 @@ Partial Class frmMain
         Controls.AddRange(New Control() {FourthLabel, MenuInitTagButton, MenuReadTagButton, MenuButton, ModesTabControl, MainStatusStrip})
         Text = "Drawer Encoder"
 
-        AddHandler TagInitStartStopButton.Click, AddressOf OnReaderReadyChanged
-        AddHandler ReadTagsStartStopButton.Click, AddressOf OnIdleTick
-        AddHandler ClearInventoryButton.Click, AddressOf OnRefreshTimerStart
-        AddHandler MenuInitTagButton.Click, AddressOf OnButtonClick
-        AddHandler MenuReadTagButton.Click, AddressOf OnButtonClick
-        AddHandler MenuButton.Click, AddressOf OnMenuDropDownOpening
-        AddHandler OptionsMenuItem.Click, AddressOf OnFormLoad
+        AddHandler TagInitStartStopButton.Click, AddressOf OnTagInitStartStopClick
+        AddHandler ReadTagsStartStopButton.Click, AddressOf OnReadTagsStartStopClick
+        AddHandler ClearInventoryButton.Click, AddressOf OnClearInventoryClick
+        AddHandler MenuInitTagButton.Click, AddressOf OnModeButtonClick
+        AddHandler MenuReadTagButton.Click, AddressOf OnModeButtonClick
+        AddHandler MenuButton.Click, AddressOf OnMenuButtonClick
+        AddHandler OptionsMenuItem.Click, AddressOf OnOptionsMenuItemClick
         AddHandler ExitMenuItem.Click, Sub() Close()
-        AddHandler InventoryColorUpdateTimer.Tick, AddressOf OnShowStatusClick
+        AddHandler InventoryColorUpdateTimer.Tick, AddressOf OnInventoryColorUpdateTick
         AddHandler FlashCountTimer.Tick, AddressOf OnRefreshTick
         AddHandler ModesTabControl.Selected, AddressOf OnTabChanged
         AddHandler Load, AddressOf ApplyInitialState

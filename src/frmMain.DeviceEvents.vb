@@ -13,7 +13,7 @@ Partial Public Class frmMain
 
 #End Region
 
-    Private Sub RefreshTagReading()
+    Private Sub ShowNextTag()
 
         Dim serialLabel As Label = Nothing
         Dim modelLabel As Label = Nothing
@@ -97,12 +97,12 @@ Partial Public Class frmMain
                 BeginInvoke(New ShiftManager.OnShiftChangeDelegate(AddressOf OnShiftChanged), manager)
             Else
 
-                UpdateStatusLabel()
+                UpdateShiftLabel()
 
                 ' The tag display is refreshed only while the form validator passes; the status
                 ' label is updated regardless.
                 If _formValidator.IsValid(validEx) Then
-                    RefreshTagReading()
+                    ShowNextTag()
                 End If
             End If
         Catch ex As Exception
@@ -124,7 +124,7 @@ Partial Public Class frmMain
                 BeginInvoke(New CoreClientControl.ConnectionStatusChangedDelegate(AddressOf OnClientConnectionChanged),
                             client, status)
             Else
-                UpdateStatusText()
+                UpdateHostStatus()
             End If
         Catch ex As Exception
             Logger.Log(LogLevel.Error, "Error OnConnectionStatus {0}", ex)
@@ -137,7 +137,7 @@ Partial Public Class frmMain
                 BeginInvoke(New CoreClientControl.TagObservationSentDelegate(AddressOf OnTagObservationSent), client,
                             total)
             Else
-                UpdateStatusText()
+                UpdateHostStatus()
             End If
         Catch ex As Exception
             Logger.Log(LogLevel.Error, "Error OnTagObservationSent {0}", ex)
@@ -150,7 +150,7 @@ Partial Public Class frmMain
                 BeginInvoke(New CoreClientControl.TagObservationStoredDelegate(AddressOf OnTagObservationStored),
                             client, total)
             Else
-                UpdateStatusText()
+                UpdateHostStatus()
             End If
         Catch ex As Exception
             Logger.Log(LogLevel.Error, "Error OnTagObservationStored {0}", ex)
@@ -182,8 +182,8 @@ Partial Public Class frmMain
             If Me.InvokeRequired Then
                 BeginInvoke(New M5eControl.StatusChangeDelegate(AddressOf OnReaderStatusChanged), client, status)
             Else
-                ' Every reader state change reruns the form load handling.
-                HandleFormLoad()
+                ' Every reader state change refreshes the reader status.
+                UpdateReaderStatus()
             End If
         Catch ex As Exception
             Logger.Log(LogLevel.Error, "Error OnStatusChange {0}", ex.Message)

@@ -52,7 +52,7 @@ Partial Public Class frmMain
         _formValidator = New FormValidator
         ' The handler is attached before the validator is registered, so every validation result
         ' reaches it.
-        AddHandler _formValidator.ControlValidated, AddressOf frmMain_FormValidatorSet
+        AddHandler _formValidator.ControlValidated, AddressOf OnControlValidated
         _formValidator.AddCustomValidator(RunNumberTextBox, Nothing, AddressOf ValidateRunNumber, True)
 
         ' Clear our fields
@@ -68,7 +68,7 @@ Partial Public Class frmMain
         ' Disable unallowed modes
         DisableRunModes()
         UpdateReaderStatus()
-        UpdateStatusText()
+        UpdateHostStatus()
 
         ' Reset our run mode
         _runMode = RunModes.Idle
@@ -80,7 +80,7 @@ Partial Public Class frmMain
         _tagManager = ShiftManager.GetTagManager(_shiftManager)
 
         'load our data
-        UpdateStatusLabel()
+        UpdateShiftLabel()
 
         ' Fall back to the default cabinet ID
         If String.IsNullOrEmpty(App.Configuration.StationName) Then
@@ -187,7 +187,7 @@ Partial Public Class frmMain
 
 #Region "Properties"
 
-    Private ReadOnly Property IsFilterEnabled() As Boolean
+    Private ReadOnly Property IsReaderEnabled() As Boolean
         Get
             ' This is False when no reader exists, so callers need no null check.
             Return If(_readerControl Is Nothing, False, _readerControl.Enabled)
@@ -204,7 +204,7 @@ Partial Public Class frmMain
             ' Clear our form.
             RunNumberTextBox.Text = Nothing
             ItemNumberValueLabel.Text = Nothing
-            ' ProcessIdleState reads these labels, so clearing them stops an old run's item and
+            ' StartTagInitialization reads these labels, so clearing them stops an old run's item and
             ' quantity from starting a new run.
             QtyValueLabel.Text = Nothing
             PanelSizeLabel.Text = Nothing
@@ -212,15 +212,15 @@ Partial Public Class frmMain
 
     End Sub
 
-    Private Sub OnReaderReadyChanged(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub OnTagInitStartStopClick(ByVal sender As Object, ByVal e As System.EventArgs)
 
         ' Mode changes happen only while the reader is enabled.
-        If IsFilterEnabled Then
+        If IsReaderEnabled Then
             Select Case _runMode
                 Case RunModes.Idle
-                    ProcessIdleState()
+                    StartTagInitialization()
                 Case RunModes.TagInitialization
-                    SetReaderMode(True)
+                    StopTagInitialization(True)
                 Case RunModes.ReadTags, RunModes.RecodeTags, RunModes.KillTags, RunModes.RepairFinishTags
                     ' Reading modes do not use the refresh timer, so it is stopped.
                     FlashCountTimer.Enabled = False
@@ -234,13 +234,13 @@ Partial Public Class frmMain
 
         ' The current tag is refreshed only during tag initialization.
         If _readerControl IsNot Nothing AndAlso _runMode = RunModes.TagInitialization Then
-            SetCurrentTag(_tagManager.CurrentTag)
+            StartWritingTag(_tagManager.CurrentTag)
         End If
 
     End Sub
 
-    Private Sub RefreshTagDisplay()
-        SetCurrentTag(_tagManager.CurrentTag)
+    Private Sub WriteNextTag()
+        StartWritingTag(_tagManager.CurrentTag)
     End Sub
 
 #End Region
@@ -294,7 +294,7 @@ Partial Public Class frmMain
 
 #Region "Run Mode Selection"
 
-    Private Sub ProcessIdleState()
+    Private Sub StartTagInitialization()
 
         If _runMode = RunModes.Idle Then
 
@@ -315,9 +315,9 @@ Partial Public Class frmMain
                 ' The mode is set before reading starts, so the first tag events already see
                 ' TagInitialization.
                 SetRunMode(RunModes.TagInitialization)
-                RefreshTagReading()
+                ShowNextTag()
                 _readerControl.StartReadTag(System.Threading.Timeout.Infinite)
-                RefreshTagDisplay()
+                WriteNextTag()
 
             End If
         End If

@@ -66,7 +66,7 @@ Partial Public Class frmMain
 
 #Region "Form Colors and Resetting"
 
-  Private Sub OnButtonClick(ByVal sender As Object, ByVal e As EventArgs)
+  Private Sub OnModeButtonClick(ByVal sender As Object, ByVal e As EventArgs)
 
     ' Clicks are ignored unless idle, so the mode cannot change during a run.
     If _runMode = RunModes.Idle Then

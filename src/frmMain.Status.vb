@@ -168,10 +168,10 @@ Partial Public Class frmMain
 	Private Sub SetRunModeControls()
 		' Controls stay enabled only while Idle or reading tags.
 		Dim ena As Boolean = If(_runMode = RunModes.Idle, True, (_runMode = RunModes.ReadTags) = True)
-		_coreClient.UpdateEnabledState(ena, True, IsFilterEnabled)
+		_coreClient.UpdateEnabledState(ena, True, IsReaderEnabled)
 	End Sub
 
-	Private Sub UpdateStatusText()
+	Private Sub UpdateHostStatus()
 
 		Dim ena As Boolean = False
 		' A value of -1 means no status index is added to the label.
@@ -223,17 +223,13 @@ Partial Public Class frmMain
 		Dim statusText As String = "Idle"
 
 		If _readerControl IsNot Nothing Then
-			ena = IsFilterEnabled
+			ena = IsReaderEnabled
 			statusText = _readerControl.StatusText
 		End If
 
 		Rg900StatusLabel.Text = String.Format("", statusText)
 		Rg900StatusLabel.BackColor = If(ena, Color.LightGreen, Color.White)
 		Rg900StatusLabel.ForeColor = If(ena, Color.Black, Color.Gray)
-	End Sub
-
-	Private Sub HandleFormLoad()
-		UpdateReaderStatus()
 	End Sub
 
 	Protected Sub SaveWindowState()
@@ -266,7 +262,7 @@ Partial Public Class frmMain
 	' The last validation failure that the form validator reported
 	Private validEx As Exception
 
-	Private Sub frmMain_FormValidatorSet(sender As Object, ctrl As Control, valid As Boolean, ex As Exception)
+	Private Sub OnControlValidated(sender As Object, ctrl As Control, valid As Boolean, ex As Exception)
 		validEx = ex
 	End Sub
 
@@ -279,8 +275,8 @@ Partial Public Class frmMain
 		MenuInitTagButton.Enabled = idle
 		MenuReadTagButton.Enabled = idle
 		RunNumberTextBox.Enabled = idle
-		TagInitStartStopButton.Enabled = IsFilterEnabled AndAlso (idle OrElse _runMode = RunModes.TagInitialization)
-		ReadTagsStartStopButton.Enabled = IsFilterEnabled AndAlso (idle OrElse _runMode = RunModes.ReadTags)
+		TagInitStartStopButton.Enabled = IsReaderEnabled AndAlso (idle OrElse _runMode = RunModes.TagInitialization)
+		ReadTagsStartStopButton.Enabled = IsReaderEnabled AndAlso (idle OrElse _runMode = RunModes.ReadTags)
 	End Sub
 
 	' No mode can start before the reader is connected.
@@ -291,7 +287,7 @@ Partial Public Class frmMain
 
 	' A lost reader ends the running mode.
 	Private Sub DeviceDisconnectedSafe()
-		If Not IsFilterEnabled AndAlso _runMode <> RunModes.Idle Then
+		If Not IsReaderEnabled AndAlso _runMode <> RunModes.Idle Then
 			SetScanning(False)
 			InventoryColorUpdateTimer.Enabled = False
 			SetRunMode(RunModes.Idle)
