@@ -54,7 +54,7 @@ Partial Public Class frmMain
     Private Sub HandleWriteTagResult(ByVal record As WriteTagRecord)
         If record.Success Then
             SendTagObservation(DirectCast(record.NewTag, IAWCTag))
-            CurrentCount += 1
+            TagsWritten += 1
             Dim nextTag As IAWCTag = _tagManager.NextTag()
             ResultValueLabel.Text = ResourceStringLookup.GetString(3451)
             ResultValueLabel.ForeColor = Color.Green
@@ -99,7 +99,7 @@ Partial Public Class frmMain
         ' These are And, not AndAlso, so every operand is evaluated and the success check runs
         ' again even when the count test already fails; the prompt appears only for a successful
         ' write.
-        If ReadCount > 0 And If(CurrentCount < ReadCount, 1, 0) = 0 And record.Success Then
+        If TagsToWrite > 0 And TagsWritten >= TagsToWrite And record.Success Then
             Dim result As DialogResult = DialogResult.None
             result = MessageBox.Show(ResourceStringLookup.GetString(3503), ResourceStringLookup.GetString(3598), MessageBoxButtons.YesNo, MessageBoxIcon.Question)
             ' Any result other than the two compared here leaves the display unrefreshed.
@@ -133,9 +133,9 @@ Partial Public Class frmMain
 
     Private Sub OnClearInventoryClick(ByVal sender As Object, ByVal e As EventArgs)
         InventoryListView.Items.Clear()
-        ' The limit is reset to a fixed value on every timer start, discarding any earlier limit.
-        LimitCount = 0
-        CountLabel.Text = CStr(LimitCount)
+        ' The list and its count of tags start again from nothing.
+        TagsInList = 0
+        CountLabel.Text = CStr(TagsInList)
 
     End Sub
 
@@ -176,37 +176,37 @@ Partial Public Class frmMain
             Try
                 ' Settings are captured before the options dialog opens so that the checks after
                 ' it can tell what the user changed.
-                Dim oldByte1 As Byte = App.Configuration.AWC96_MfrCode
-                Dim oldByte2 As Byte = App.Configuration.AWC96_FilterValue
-                Dim oldByte3 As Byte = App.Configuration.AWC96_ProcCode
-                Dim oldByte4 As Byte = App.Configuration.AWC96_PlantCode
+                Dim oldMfrCode As Byte = App.Configuration.AWC96_MfrCode
+                Dim oldFilterValue As Byte = App.Configuration.AWC96_FilterValue
+                Dim oldProcCode As Byte = App.Configuration.AWC96_ProcCode
+                Dim oldPlantCode As Byte = App.Configuration.AWC96_PlantCode
 
-                Dim oldTime1 As TimeSpan = App.Configuration.Shift1StartTime
-                Dim oldTime2 As TimeSpan = App.Configuration.Shift2StartTime
-                Dim oldTime3 As TimeSpan = App.Configuration.Shift3StartTime
-                Dim oldText As String = App.Configuration.CoreEndpointName
+                Dim oldShift1Start As TimeSpan = App.Configuration.Shift1StartTime
+                Dim oldShift2Start As TimeSpan = App.Configuration.Shift2StartTime
+                Dim oldShift3Start As TimeSpan = App.Configuration.Shift3StartTime
+                Dim oldEndpointName As String = App.Configuration.CoreEndpointName
 
                 Dim result As DialogResult = optionsForm.ShowDialog()
 
                 ' The core client is updated only when the text setting differs from its value
                 ' before the dialog.
-                If String.Compare(App.Configuration.CoreEndpointName, oldText, True) <> 0 Then
+                If String.Compare(App.Configuration.CoreEndpointName, oldEndpointName, True) <> 0 Then
                     _coreClient.EndpointName = App.Configuration.CoreEndpointName
                 End If
 
                 ' OrElse stops at the first changed time. A shift change rebuilds the shift
                 ' manager first, because the tag manager is then built from that new instance.
-                If App.Configuration.Shift1StartTime <> oldTime1 OrElse _
-                   App.Configuration.Shift2StartTime <> oldTime2 OrElse _
-                   App.Configuration.Shift3StartTime <> oldTime3 Then
+                If App.Configuration.Shift1StartTime <> oldShift1Start OrElse _
+                   App.Configuration.Shift2StartTime <> oldShift2Start OrElse _
+                   App.Configuration.Shift3StartTime <> oldShift3Start Then
                     _shiftManager = ShiftManager.CreateDefaultManager(App.Configuration.Shift1StartTime, App.Configuration.Shift2StartTime, App.Configuration.Shift3StartTime)
                     AddHandler _shiftManager.OnShiftChange, New ShiftManager.OnShiftChangeDelegate(AddressOf OnShiftChanged)
                     UpdateShiftLabel()
                     _tagManager = ShiftManager.GetTagManager(_shiftManager)
-                ElseIf App.Configuration.AWC96_MfrCode <> oldByte1 OrElse _
-                       App.Configuration.AWC96_FilterValue <> oldByte2 OrElse _
-                       App.Configuration.AWC96_ProcCode <> oldByte3 OrElse _
-                       App.Configuration.AWC96_PlantCode <> oldByte4 Then
+                ElseIf App.Configuration.AWC96_MfrCode <> oldMfrCode OrElse _
+                       App.Configuration.AWC96_FilterValue <> oldFilterValue OrElse _
+                       App.Configuration.AWC96_ProcCode <> oldProcCode OrElse _
+                       App.Configuration.AWC96_PlantCode <> oldPlantCode Then
                     _tagManager = ShiftManager.GetTagManager(_shiftManager)
                 End If
                 If _readerControl.IsConnected Then

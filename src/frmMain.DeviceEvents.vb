@@ -15,10 +15,10 @@ Partial Public Class frmMain
 
     Private Sub ShowNextTag()
 
-        Dim serialLabel As Label = Nothing
-        Dim modelLabel As Label = Nothing
-        Dim versionLabel As Label = Nothing
-        Dim writeEPC As Button = Nothing
+        Dim nextTagLabel As Label = Nothing
+        Dim messageLabel As Label = Nothing
+        Dim tagCountLabel As Label = Nothing
+        Dim writeButton As Button = Nothing
 
         ' Only TagInitialization binds the device labels and write button; any other mode, Idle
         ' included, leaves the form untouched.
@@ -27,18 +27,18 @@ Partial Public Class frmMain
                 Return
             Case RunModes.TagInitialization
 
-                serialLabel = NextTagIdValueLabel
-                modelLabel = MessageValueLabel
-                versionLabel = CountStatusLabel
-                writeEPC = WriteTagButton
+                nextTagLabel = NextTagIdValueLabel
+                messageLabel = MessageValueLabel
+                tagCountLabel = CountStatusLabel
+                writeButton = WriteTagButton
 
             Case Else
                 Return
         End Select
 
         ' The write button stays disabled unless a selected tag was found and its EPC reached the
-        ' serial label without an exception.
-        Dim writeEPCEnabled As Boolean = False
+        ' next tag label without an exception.
+        Dim writeButtonEnabled As Boolean = False
         Try
             Dim tag As IAWCTag = _tagManager.CurrentTag
 
@@ -49,41 +49,41 @@ Partial Public Class frmMain
                     newEPC = newEPC.Replace("", "")
                 End If
 
-                serialLabel.Text = newEPC
-                writeEPCEnabled = True
-                modelLabel.Text = Nothing
+                nextTagLabel.Text = newEPC
+                writeButtonEnabled = True
+                messageLabel.Text = Nothing
             Else
-                modelLabel.Text = "No tags available"
+                messageLabel.Text = "No tags available"
             End If
-            modelLabel.ForeColor = Color.Black
+            messageLabel.ForeColor = Color.Black
 
         Catch ex As Exception
-            modelLabel.Text = ex.Message
-            modelLabel.ForeColor = Color.Red
+            messageLabel.Text = ex.Message
+            messageLabel.ForeColor = Color.Red
         End Try
 
         ' Can't configure unless there is at least one tag
-        ShowCountStatus(versionLabel)
-        writeEPC.Enabled = writeEPCEnabled
+        ShowCountStatus(tagCountLabel)
+        writeButton.Enabled = writeButtonEnabled
 
     End Sub
 
     ''' <summary>
-    ''' Example: ReadCount 10 and CurrentCount 4 show the processing text with 4, 10 and 6
-    ''' remaining. Once CurrentCount reaches ReadCount the selection-change text is shown, and with
-    ''' no reads only CurrentCount is reported.
+    ''' Example: TagsToWrite 10 and TagsWritten 4 show the processing text with 4, 10 and 6
+    ''' remaining. Once TagsWritten reaches TagsToWrite the selection-change text is shown, and with
+    ''' nothing to write only TagsWritten is reported.
     ''' </summary>
     Private Sub ShowCountStatus(ByVal statusLabel As Label)
 
-        If ReadCount > 0 Then
-            If CurrentCount < ReadCount Then
-                statusLabel.Text = String.Format(StringsEn.WriteEPCProcessingTags, CurrentCount, ReadCount,
-                                               (ReadCount - CurrentCount))
+        If TagsToWrite > 0 Then
+            If TagsWritten < TagsToWrite Then
+                statusLabel.Text = String.Format(StringsEn.WriteEPCProcessingTags, TagsWritten, TagsToWrite,
+                                               (TagsToWrite - TagsWritten))
             Else
-                statusLabel.Text = String.Format(StringsEn.TagSelectionChange, CurrentCount, ReadCount)
+                statusLabel.Text = String.Format(StringsEn.TagSelectionChange, TagsWritten, TagsToWrite)
             End If
         Else
-            statusLabel.Text = String.Format(StringsEn.ActionTagCount, CurrentCount)
+            statusLabel.Text = String.Format(StringsEn.ActionTagCount, TagsWritten)
         End If
     End Sub
 

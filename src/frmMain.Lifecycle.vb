@@ -301,11 +301,11 @@ Partial Public Class frmMain
             _tagManager.ItemNumber = ItemNumberValueLabel.Text
             _tagManager.StationID = App.Configuration.AWC96_StationId
 
-            ' ReadCount comes from the quantity label that a successful run lookup filled in.
+            ' TagsToWrite comes from the quantity label that a successful run lookup filled in.
             ' Empty, non-numeric, zero or negative values leave the screen Idle and start nothing.
-            If Integer.TryParse(QtyValueLabel.Text.Trim(), ReadCount) AndAlso ReadCount >= 1 Then
+            If Integer.TryParse(QtyValueLabel.Text.Trim(), TagsToWrite) AndAlso TagsToWrite >= 1 Then
 
-                CurrentCount = 0
+                TagsWritten = 0
 
                 App.Configuration.LastItemNumber = ItemNumberValueLabel.Text
 

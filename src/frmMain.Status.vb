@@ -113,8 +113,8 @@ Partial Public Class frmMain
 				InventoryListView.Items.Add(lvi)
 
 				' Only new items are counted, so repeat reads never change the total.
-				LimitCount += 1
-				CountLabel.Text = LimitCount.ToString()
+				TagsInList += 1
+				CountLabel.Text = TagsInList.ToString()
 
 			End If
 

@@ -57,10 +57,10 @@ Partial Public Class frmMain
 
 #Region "Tag processing and detection variables"
     Private StatusText As String
-    Private ReadCount As Integer
+    Private TagsToWrite As Integer
     Private IsStarted As Boolean
-    Private CurrentCount As Integer
-    Private LimitCount As Integer
+    Private TagsWritten As Integer
+    Private TagsInList As Integer
     Private CurrentTag As IAWCTag
 #End Region
 
