@@ -25,7 +25,7 @@ Partial Public Class frmMain
                 ItemNumberValueLabel.Text = Nothing
                 RunNumberTextBox.Text = Nothing
                 QtyValueLabel.Text = Nothing
-                PanelSizeLabel.Text = Nothing
+                PanelSizeValueLabel.Text = Nothing
             End If
             RunNumberTextBox.Focus()
 

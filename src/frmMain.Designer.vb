@@ -8,9 +8,9 @@ Partial Class frmMain
         _components = New System.ComponentModel.Container()
         MenuContextStrip = New ContextMenuStrip(_components)
         OptionsMenuItem = New ToolStripMenuItem("Options...")
-        MenuSeparator2 = New ToolStripSeparator()
+        MenuSeparator = New ToolStripSeparator()
         ExitMenuItem = New ToolStripMenuItem("Exit")
-        MenuContextStrip.Items.AddRange(New ToolStripItem() {OptionsMenuItem, MenuSeparator2, ExitMenuItem})
+        MenuContextStrip.Items.AddRange(New ToolStripItem() {OptionsMenuItem, MenuSeparator, ExitMenuItem})
         InventoryColorUpdateTimer = New Timer(_components)
         FlashCountTimer = New Timer(_components) With {.Interval = 1000}
 
@@ -21,19 +21,19 @@ Partial Class frmMain
         MainStatusStrip = New StatusStrip()
         MainStatusStrip.Items.AddRange(New ToolStripItem() {VersionLabel, CurrentShiftLabel, HostStatusLabel, Rg900StatusLabel})
 
-        FourthLabel = New Label() With {.Text = "Mode", .Location = New Point(10, 10), .Size = New Size(140, 24), .TextAlign = ContentAlignment.MiddleCenter}
+        ModeLabel = New Label() With {.Text = "Mode", .Location = New Point(10, 10), .Size = New Size(140, 24), .TextAlign = ContentAlignment.MiddleCenter}
         MenuInitTagButton = New Button() With {.Text = "Tag Initialization", .Location = New Point(10, 40), .Size = New Size(140, 50)}
         MenuReadTagButton = New Button() With {.Text = "Read Tags", .Location = New Point(10, 100), .Size = New Size(140, 50)}
         MenuButton = New Button() With {.Text = "Menu", .Location = New Point(10, 440), .Size = New Size(140, 40), .Anchor = AnchorStyles.Bottom Or AnchorStyles.Left}
 
-        FirstLabel = New Label() With {.Text = "Run #", .AutoSize = True}
+        RunNumberLabel = New Label() With {.Text = "Run #", .AutoSize = True}
         RunNumberTextBox = New TextBox() With {.Width = 200}
         ItemNumberLabel = New Label() With {.Text = "Item #", .AutoSize = True}
         ItemNumberValueLabel = New Label() With {.AutoSize = True}
         QuantityLabel = New Label() With {.Text = "Quantity", .AutoSize = True}
         QtyValueLabel = New Label() With {.AutoSize = True}
-        Label2 = New Label() With {.Text = "Panel size", .AutoSize = True}
-        PanelSizeLabel = New Label() With {.AutoSize = True}
+        PanelSizeLabel = New Label() With {.Text = "Panel size", .AutoSize = True}
+        PanelSizeValueLabel = New Label() With {.AutoSize = True}
         Separator1Label = New Label() With {.BorderStyle = BorderStyle.Fixed3D, .Height = 2, .Dock = DockStyle.Fill}
         NextTagIdLabel = New Label() With {.Text = "Next tag", .AutoSize = True}
         NextTagIdValueLabel = New Label() With {.AutoSize = True}
@@ -51,8 +51,8 @@ Partial Class frmMain
         LayoutPanel.ColumnStyles.Add(New ColumnStyle(SizeType.Absolute, 120))
         LayoutPanel.ColumnStyles.Add(New ColumnStyle(SizeType.Percent, 100))
         Dim rows As Control()() = {
-            New Control() {FirstLabel, RunNumberTextBox}, New Control() {ItemNumberLabel, ItemNumberValueLabel},
-            New Control() {QuantityLabel, QtyValueLabel}, New Control() {Label2, PanelSizeLabel},
+            New Control() {RunNumberLabel, RunNumberTextBox}, New Control() {ItemNumberLabel, ItemNumberValueLabel},
+            New Control() {QuantityLabel, QtyValueLabel}, New Control() {PanelSizeLabel, PanelSizeValueLabel},
             New Control() {Separator1Label}, New Control() {NextTagIdLabel, NextTagIdValueLabel},
             New Control() {LastTagIdLabel, LastTagIdValueLabel}, New Control() {ResultLabel, ResultValueLabel},
             New Control() {MessageValueLabel}, New Control() {Separator2Label}, New Control() {CountStatusLabel},
@@ -86,7 +86,7 @@ Partial Class frmMain
         ModesTabControl.TabPages.AddRange(New TabPage() {TagInitializingTabPage, ReadTagsTabPage})
 
         ClientSize = New Size(780, 512)
-        Controls.AddRange(New Control() {FourthLabel, MenuInitTagButton, MenuReadTagButton, MenuButton, ModesTabControl, MainStatusStrip})
+        Controls.AddRange(New Control() {ModeLabel, MenuInitTagButton, MenuReadTagButton, MenuButton, ModesTabControl, MainStatusStrip})
         Text = "Drawer Encoder"
 
         AddHandler TagInitStartStopButton.Click, AddressOf OnTagInitStartStopClick
@@ -121,7 +121,7 @@ Partial Class frmMain
     Friend WithEvents LastTagIdValueLabel As System.Windows.Forms.Label
     Friend WithEvents Separator1Label As System.Windows.Forms.Label
     Friend WithEvents Separator2Label As System.Windows.Forms.Label
-    Friend WithEvents Label2 As System.Windows.Forms.Label
+    Friend WithEvents PanelSizeLabel As System.Windows.Forms.Label
     Friend WithEvents QuantityLabel As System.Windows.Forms.Label
     Friend WithEvents CountLabel As System.Windows.Forms.Label
     Friend WithEvents CountStatusLabel As System.Windows.Forms.Label
@@ -140,15 +140,15 @@ Partial Class frmMain
     Friend WithEvents MenuButton As System.Windows.Forms.Button
     Friend WithEvents MenuContextStrip As System.Windows.Forms.ContextMenuStrip
     Friend WithEvents OptionsMenuItem As System.Windows.Forms.ToolStripMenuItem
-    Friend WithEvents MenuSeparator2 As System.Windows.Forms.ToolStripSeparator
+    Friend WithEvents MenuSeparator As System.Windows.Forms.ToolStripSeparator
     Friend WithEvents ExitMenuItem As System.Windows.Forms.ToolStripMenuItem
     Friend WithEvents DescriptionColumnHeader As System.Windows.Forms.ColumnHeader
     Friend WithEvents FlashCountTimer As System.Windows.Forms.Timer
-    Friend WithEvents PanelSizeLabel As System.Windows.Forms.Label
+    Friend WithEvents PanelSizeValueLabel As System.Windows.Forms.Label
     Friend WithEvents QtyValueLabel As System.Windows.Forms.Label
     Friend WithEvents ItemNumberValueLabel As System.Windows.Forms.Label
-    Friend WithEvents FirstLabel As System.Windows.Forms.Label
+    Friend WithEvents RunNumberLabel As System.Windows.Forms.Label
     Friend WithEvents RunNumberTextBox As System.Windows.Forms.TextBox
     Friend WithEvents ReadTagCountLabel As System.Windows.Forms.Label
-    Friend WithEvents FourthLabel As System.Windows.Forms.Label
+    Friend WithEvents ModeLabel As System.Windows.Forms.Label
 End Class

@@ -63,7 +63,7 @@ Partial Public Class frmMain
         ResultValueLabel.Text = Nothing
         ItemNumberValueLabel.Text = Nothing
         QtyValueLabel.Text = Nothing
-        PanelSizeLabel.Text = Nothing
+        PanelSizeValueLabel.Text = Nothing
 
         ' Disable unallowed modes
         DisableRunModes()
@@ -207,7 +207,7 @@ Partial Public Class frmMain
             ' StartTagInitialization reads these labels, so clearing them stops an old run's item and
             ' quantity from starting a new run.
             QtyValueLabel.Text = Nothing
-            PanelSizeLabel.Text = Nothing
+            PanelSizeValueLabel.Text = Nothing
         End If
 
     End Sub
@@ -253,7 +253,7 @@ Partial Public Class frmMain
         ' run's details on screen.
         ItemNumberValueLabel.Text = Nothing
         QtyValueLabel.Text = Nothing
-        PanelSizeLabel.Text = Nothing
+        PanelSizeValueLabel.Text = Nothing
 
         Dim Result As Boolean
 
@@ -273,7 +273,7 @@ Partial Public Class frmMain
                     ItemNumberValueLabel.Text = RfidRecord.ItemNumber
                     QtyValueLabel.Text = RfidRecord.Quantity.ToString()
 
-                    PanelSizeLabel.Text = String.Format(ResourceStringLookup.GetString(3432), RfidRecord.PanelWidthASCII, RfidRecord.PanelLengthASCII)
+                    PanelSizeValueLabel.Text = String.Format(ResourceStringLookup.GetString(3432), RfidRecord.PanelWidthASCII, RfidRecord.PanelLengthASCII)
 
                     Result = True
 

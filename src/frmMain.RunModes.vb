@@ -102,8 +102,8 @@ Partial Public Class frmMain
   Private Sub ApplyInitialState(ByVal sender As Object, ByVal e As EventArgs)
 
     WriteTagButton.Visible = False
-    FourthLabel.BackColor = SystemColors.Control
-    FourthLabel.ForeColor = SystemColors.ControlText
+    ModeLabel.BackColor = SystemColors.Control
+    ModeLabel.ForeColor = SystemColors.ControlText
   End Sub
 
 

@@ -99,7 +99,7 @@ Public Class MainFormTests
         StartStation()
         EnterRun("100234")
         Assert.That({mForm.ItemNumberValueLabel.Text, mForm.QtyValueLabel.Text}, [Is].EqualTo({"204518", "3"}))
-        Assert.That(mForm.PanelSizeLabel.Text, [Is].Not.Empty)
+        Assert.That(mForm.PanelSizeValueLabel.Text, [Is].Not.Empty)
         Dim ex As Exception = Nothing
         For Each run As String In {"999999", "12a"}
             EnterRun(run)
