@@ -57,19 +57,19 @@ Partial Public Class M5eControl
                     Return False
                 End If
 
-                Dim TA As RFIDTag = AWCTagList.Item(0)
+                Dim TagInField As RFIDTag = AWCTagList.Item(0)
                 Dim TempWriteTagRec As WriteTagRecord = Nothing
 
                 ' mCurrentTagId holds the tag being worked on across passes. A different tag
                 ' appearing before that one is reported ends the write with WrongTag.
-                If Not IsEmptyString(mCurrentTagId) AndAlso mCurrentTagId <> TA.TagId Then
-                    Log(LogLevel.Warning, "Controller - Expected tag %s but found tag %s", mCurrentTagId, TA.TagId)
+                If Not IsEmptyString(mCurrentTagId) AndAlso mCurrentTagId <> TagInField.TagId Then
+                    Log(LogLevel.Warning, "Controller - Expected tag %s but found tag %s", mCurrentTagId, TagInField.TagId)
                     If mWriteTagMgr.TagExists(mCurrentTagId) Then
                         TempWriteTagRec = mWriteTagMgr.GetTag(mCurrentTagId)
                         TempWriteTagRec.ErrorCode = WriteTagRecord.TagError.WrongTag
-                        TempWriteTagRec.FailureMsg = "Tag " & TempWriteTagRec.TagId & " was replaced by " & TA.TagId
+                        TempWriteTagRec.FailureMsg = "Tag " & TempWriteTagRec.TagId & " was replaced by " & TagInField.TagId
                     Else
-                        TempWriteTagRec = WriteTagRecord.Create("Expected tag " & mCurrentTagId & " was replaced by " & TA.TagId, _
+                        TempWriteTagRec = WriteTagRecord.Create("Expected tag " & mCurrentTagId & " was replaced by " & TagInField.TagId, _
                                                                 WriteTagRecord.TagError.WrongTag)
                     End If
                     mCurrentTagId = Nothing
@@ -79,13 +79,13 @@ Partial Public Class M5eControl
 
                 ' A tag not yet recorded goes through HandleTagWriteNewTag, which always adds its
                 ' record, so GetTag below finds it.
-                If Not mWriteTagMgr.TagExists(TA.TagId) Then
-                    Dim NewTagFailed As Boolean = HandleTagWriteNewTag(TA)
+                If Not mWriteTagMgr.TagExists(TagInField.TagId) Then
+                    Dim NewTagFailed As Boolean = HandleTagWriteNewTag(TagInField)
                     IsNewTag = True
                 End If
 
-                TempWriteTagRec = mWriteTagMgr.GetTag(TA.TagId)
-                mCurrentTagId = TA.TagId
+                TempWriteTagRec = mWriteTagMgr.GetTag(TagInField.TagId)
+                mCurrentTagId = TagInField.TagId
 
                 ' A new tag's result is reported on the next pass, when its stored status is acted
                 ' on here.
@@ -101,7 +101,7 @@ Partial Public Class M5eControl
                         Case WriteTagRecord.TagStatus.Written
                             ' A mismatch after writing means the new coding did not read back, so
                             ' the tag is written again rather than reported.
-                            If Not TA.EPCData.Equals(TempWriteTagRec.NewTag) Then
+                            If Not TagInField.EPCData.Equals(TempWriteTagRec.NewTag) Then
                                 TempWriteTagRec.Status = WriteTagRecord.TagStatus.NotProcessed
                                 If WriteToTag(TempWriteTagRec.TagDataBytes, TempWriteTagRec.NewTag.Words) Then
                                     TempWriteTagRec.Status = WriteTagRecord.TagStatus.Written
@@ -144,20 +144,20 @@ Partial Public Class M5eControl
     ''' <summary>
     ''' Returns True when the tag is refused, not when the write succeeds.
     ''' </summary>
-    Protected Function HandleTagWriteNewTag(ByVal TA As RFIDTag) As Boolean
+    Protected Function HandleTagWriteNewTag(ByVal TagInField As RFIDTag) As Boolean
         Dim Success As Boolean = False
         ' The target coding comes from mTagDataToWrite, set by the write start event.
-        Dim AWCTagRec As WriteTagRecord = WriteTagRecord.Create(TA.EPCData, TA.TagData, mTagDataToWrite)
-        Dim AWCTag As IAWCTag = TryCast(TA.EPCData, IAWCTag)
-        Dim IsSPCCTag As Boolean = AWCTag IsNot Nothing
+        Dim AWCTagRec As WriteTagRecord = WriteTagRecord.Create(TagInField.EPCData, TagInField.TagData, mTagDataToWrite)
+        Dim AWCTag As IAWCTag = TryCast(TagInField.EPCData, IAWCTag)
+        Dim IsAWCTag As Boolean = AWCTag IsNot Nothing
 
         ' A plain write refuses tags that already hold AWC coding; a rewrite refuses tags that do
         ' not.
-        If IsSPCCTag AndAlso Not mTagRewrite Then
+        If IsAWCTag AndAlso Not mTagRewrite Then
             AWCTagRec.FailureMsg = "Tag already written"
             AWCTagRec.Status = WriteTagRecord.TagStatus.Ignored
             Success = True
-        ElseIf Not IsSPCCTag AndAlso mTagRewrite Then
+        ElseIf Not IsAWCTag AndAlso mTagRewrite Then
             AWCTagRec.FailureMsg = "Not an AWC Tag"
             AWCTagRec.Status = WriteTagRecord.TagStatus.Ignored
             Success = True

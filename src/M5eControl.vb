@@ -829,7 +829,7 @@ Partial Public Class M5eControl
 
         Dim TagCount As Byte
         Dim Status As Boolean = True
-        Dim GetRes As Integer = 0
+        Dim TagsRemaining As Integer = 0
 
         Try
             ' The reader buffer is cleared first, so only tags from this inventory are returned.
@@ -842,10 +842,10 @@ Partial Public Class M5eControl
                     ' GetTagsRemaining reports none left.
                     Do
                         Status = mMercuryComm.GetTagBuffer(MetaDataFlags.All, ReturnedTags)
-                        Status = mMercuryComm.GetTagsRemaining(GetRes)
+                        Status = mMercuryComm.GetTagsRemaining(TagsRemaining)
 
                         AWCTagList.AddRange(ReturnedTags)
-                    Loop While GetRes > 0
+                    Loop While TagsRemaining > 0
                 End If
             End If
 
@@ -867,7 +867,7 @@ Partial Public Class M5eControl
         Dim ReturnedTags As List(Of RFIDTag) = New List(Of RFIDTag)
         Dim TagCount As Byte = 0
         Dim Status As Boolean = True
-        Dim GetRes As Integer = 0
+        Dim TagsRemaining As Integer = 0
 
         Try
             Status = mMercuryComm.ClearTagBuffer()
@@ -886,8 +886,8 @@ Partial Public Class M5eControl
                             TagList.Add(MemTag)
                         End If
                     Next
-                    Status = mMercuryComm.GetTagsRemaining(GetRes)
-                Loop While GetRes > 0
+                    Status = mMercuryComm.GetTagsRemaining(TagsRemaining)
+                Loop While TagsRemaining > 0
             End If
 
             ' Error code &H400 is not treated as a fault here; other nonzero codes are.
