@@ -55,7 +55,7 @@ Partial Public Class frmMain
         If record.Success Then
             SendTagObservation(DirectCast(record.NewTag, IAWCTag))
             TagsWritten += 1
-            Dim nextTag As IAWCTag = _tagManager.NextTag()
+            _tagManager.NextTag()
             ResultValueLabel.Text = ResourceStringLookup.GetString(3451)
             ResultValueLabel.ForeColor = Color.Green
             LastTagIdValueLabel.Text = record.NewTag.ToString()
@@ -83,8 +83,7 @@ Partial Public Class frmMain
                 ' manager past it before the reading is refreshed.
                 Case WriteTagRecord.TagError.WrongTag
                     If Not IsStarted Then
-                        Dim unusedTag As IAWCTag = _tagManager.NextTag()
-
+                        _tagManager.NextTag()
                     End If
 
                     ShowNextTag()
@@ -100,8 +99,7 @@ Partial Public Class frmMain
         ' again even when the count test already fails; the prompt appears only for a successful
         ' write.
         If TagsToWrite > 0 And TagsWritten >= TagsToWrite And record.Success Then
-            Dim result As DialogResult = DialogResult.None
-            result = MessageBox.Show(ResourceStringLookup.GetString(3503), ResourceStringLookup.GetString(3598), MessageBoxButtons.YesNo, MessageBoxIcon.Question)
+            Dim result As DialogResult = MessageBox.Show(ResourceStringLookup.GetString(3503), ResourceStringLookup.GetString(3598), MessageBoxButtons.YesNo, MessageBoxIcon.Question)
             ' Any result other than the two compared here leaves the display unrefreshed.
             If result = DialogResult.Yes Then
                 WriteNextTag()
@@ -152,7 +150,7 @@ Partial Public Class frmMain
         If _runMode = RunModes.ReadTags Then
             InventoryColorUpdateTimer.Enabled = False
 
-            Dim started As Boolean = _readerControl.StopReadTagWithWait(1500)
+            _readerControl.StopReadTagWithWait(1500)
             SetRunMode(RunModes.Idle)
         End If
     End Sub
@@ -172,7 +170,7 @@ Partial Public Class frmMain
 
         ' The options dialog opens only after the configured password is accepted.
         If ValidatePassword(App.Configuration.SQLPassword) Then
-            Dim optionsForm As frmOptions = New frmOptions(_readerControl, _runMode <> RunModes.Idle)
+            Dim optionsForm As New frmOptions(_readerControl, _runMode <> RunModes.Idle)
             Try
                 ' Settings are captured before the options dialog opens so that the checks after
                 ' it can tell what the user changed.
@@ -186,7 +184,7 @@ Partial Public Class frmMain
                 Dim oldShift3Start As TimeSpan = App.Configuration.Shift3StartTime
                 Dim oldEndpointName As String = App.Configuration.CoreEndpointName
 
-                Dim result As DialogResult = optionsForm.ShowDialog()
+                optionsForm.ShowDialog()
 
                 ' The core client is updated only when the text setting differs from its value
                 ' before the dialog.
@@ -200,7 +198,7 @@ Partial Public Class frmMain
                    App.Configuration.Shift2StartTime <> oldShift2Start OrElse _
                    App.Configuration.Shift3StartTime <> oldShift3Start Then
                     _shiftManager = ShiftManager.CreateDefaultManager(App.Configuration.Shift1StartTime, App.Configuration.Shift2StartTime, App.Configuration.Shift3StartTime)
-                    AddHandler _shiftManager.OnShiftChange, New ShiftManager.OnShiftChangeDelegate(AddressOf OnShiftChanged)
+                    AddHandler _shiftManager.OnShiftChange, AddressOf OnShiftChanged
                     UpdateShiftLabel()
                     _tagManager = ShiftManager.GetTagManager(_shiftManager)
                 ElseIf App.Configuration.AWC96_MfrCode <> oldMfrCode OrElse _
@@ -240,7 +238,7 @@ Partial Public Class frmMain
     ''' The tag has the same TDS.EPCEncoding requirement as in StartWritingTag.
     ''' </summary>
     Private Sub SendTagObservation(ByVal tag As IAWCTag)
-        Dim observation As TagObservation = New TagObservation()
+        Dim observation As New TagObservation()
         observation.Timestamp = DateTime.Now
         observation.Warehouse = RfidRecord.WareHouse
         observation.RunNumber = RfidRecord.RunNumber
@@ -255,10 +253,8 @@ Partial Public Class frmMain
     ''' _shiftManager must exist before this is called.
     ''' </summary>
     Private Sub UpdateShiftLabel()
-        Dim statusLabel As ToolStripStatusLabel = CurrentShiftLabel
         Dim format As String = ResourceStringLookup.GetString(3623)
-        Dim shiftNumber As Integer = _shiftManager.CurrentShift
-        statusLabel.Text = String.Format(format, CStr(shiftNumber), CObj(_shiftManager.CurrentShiftStart))
+        CurrentShiftLabel.Text = String.Format(format, _shiftManager.CurrentShift, _shiftManager.CurrentShiftStart)
 
     End Sub
 End Class

@@ -88,7 +88,7 @@ Partial Public Class frmMain
             ' The fallback cabinet ID must be stored before CreateClient below, which reads it.
             App.Configuration.StationName = ResourceStringLookup.GetString(172)
 
-            Dim saved As Boolean = App.Configuration.Write()
+            App.Configuration.Write()
 
         End If
 
@@ -172,7 +172,7 @@ Partial Public Class frmMain
 
             RemoveHandler _coreClient.TagObservationSent, AddressOf OnTagObservationSent
             RemoveHandler _coreClient.TagObservationStored, AddressOf OnTagObservationStored
-            Dim disconnected As Boolean = _coreClient.Disconnect(5000)
+            _coreClient.Disconnect(5000)
             ' This handler stays attached until after Disconnect, so a status change raised during
             ' the disconnect can still be handled.
             RemoveHandler _coreClient.ConnectionStatusChanged, AddressOf OnClientConnectionChanged
@@ -310,7 +310,7 @@ Partial Public Class frmMain
                 App.Configuration.LastItemNumber = ItemNumberValueLabel.Text
 
                 ' Save it.
-                Dim saved As Boolean = App.Configuration.Write()
+                App.Configuration.Write()
 
                 ' The mode is set before reading starts, so the first tag events already see
                 ' TagInitialization.

@@ -27,14 +27,12 @@ Partial Public Class frmMain
 
   Private Function ValidatePassword(ByVal password As String) As Boolean
 
-    Dim result As Boolean = False
     Using pwd As New frmEnterPassword
       If pwd.ShowDialog = Windows.Forms.DialogResult.OK Then
         ' Only the typed entry is trimmed, not the expected password. Cancel or a mismatch returns
         ' False.
         If Trim(pwd.Password) = password Then
-          result = True
-          Return result
+          Return True
         End If
         MessageBox.Show("Unable to electronically authenticate your password, defaulting to local password." +
                         vbCrLf + vbCrLf + "Do not press cancel and the system will create a local temporary pass code. This will be sent to CabineTRACK so that working with the system will continue to work in just a few minutes.",
@@ -43,7 +41,7 @@ Partial Public Class frmMain
                         MessageBoxIcon.Warning)
       End If
     End Using
-    Return result
+    Return False
 
   End Function
 

@@ -167,7 +167,7 @@ Partial Public Class frmMain
 
 	Private Sub SetRunModeControls()
 		' Controls stay enabled only while Idle or reading tags.
-		Dim ena As Boolean = If(_runMode = RunModes.Idle, True, (_runMode = RunModes.ReadTags) = True)
+		Dim ena As Boolean = (_runMode = RunModes.Idle OrElse _runMode = RunModes.ReadTags)
 		_coreClient.UpdateEnabledState(ena, True, IsReaderEnabled)
 	End Sub
 
