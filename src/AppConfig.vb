@@ -62,8 +62,8 @@ Public Class AppConfig
     ''' Assigns every stored property, so a new property needs a line here to get a default.
     ''' </summary>
     Public Sub SetDefaults()
-        SettingsUpgraded = False
-        RG900_SerialNumber = ""
+        SettingsUpgraded = DEFAULT_SettingsUpgraded
+        RG900_SerialNumber = DEFAULT_RG900_SerialNumber
         RG900_Antenna = DEFAULT_RG900_Antenna
         RG900_TxPower_dBm = DEFAULT_RG900_TxPower_dBm
 
@@ -87,13 +87,13 @@ Public Class AppConfig
         InstalledResourceCode = DEFAULT_InstalledResourceCode
         InstalledResourceCode2 = DEFAULT_InstalledResourceCode2
         InstalledResourceCode3 = DEFAULT_InstalledResourceCode3
-        VerboseLogging = False
+        VerboseLogging = DEFAULT_VerboseLogging
         AllowOffline = DEFAULT_AllowOffline
 
         ' Defaults when starting the application
         Location = DEFAULT_Location
         WindowSize = DEFAULT_WindowSize
-        WindowState = FormWindowState.Normal
+        WindowState = DEFAULT_WindowState
 
         SQLDataSource = DEFAULT_SQLDataSource
         SQLInitialCatalog = DEFAULT_SQLInitialCatalog
@@ -169,10 +169,9 @@ Public Class AppConfig
     ''' encrypted.
     ''' </summary>
     Protected Overrides Function OnCreateDefaultProvider(ByVal sectionName As String, ByVal configData As Object) As IConfigurationProvider
-        Dim appDataRoot As IO.DirectoryInfo
         ' The folder must exist before the provider can write the file into it.
         If Not IO.Directory.Exists(ConfigStore.StoragePath) Then _
-            appDataRoot = IO.Directory.CreateDirectory(ConfigStore.StoragePath)
+            IO.Directory.CreateDirectory(ConfigStore.StoragePath)
 
         Dim provider As New ConfigurationFileConfigurationProvider(Of AppConfig)() With {.ConfigurationSection = sectionName}
         With provider

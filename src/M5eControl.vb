@@ -727,7 +727,7 @@ Partial Public Class M5eControl
         ' used instead.
         Dim RegionRead As Boolean = mMercuryComm.GetRegion(Region)
 
-        Success = mMercuryComm.SetProtocol(5)
+        Success = mMercuryComm.SetProtocol(ProtocolValue.Gen2)
 
         If Success Then
             Success = mMercuryComm.SetRegion(Region)
