@@ -137,14 +137,14 @@ Partial Public Class frmMain
 			Dim time As DateTime = If(TypeOf lvi.Tag Is DateTime, DirectCast(lvi.Tag, DateTime), DateTime.MinValue)
 
 			' Get the seconds since the last detection
-			Dim remaining As Integer = CInt(DateTime.Now.Subtract(time).TotalSeconds)
+			Dim age As Integer = CInt(DateTime.Now.Subtract(time).TotalSeconds)
 
 			' Items seen within the last minute keep whatever colour they already have.
-			If remaining < 61 Then Continue For
-			If remaining > 91 Then remaining = 91
+			If age < 61 Then Continue For
+			If age > 91 Then age = 91
 
 			' Get the percentage of the fade
-			Dim pct As Double = CDbl(remaining - 61) / 30
+			Dim pct As Double = (age - 61) / 30
 
 			Dim alpha As Integer = 71
 			Dim red As Integer = 99
@@ -157,7 +157,7 @@ Partial Public Class frmMain
 
 			' Clearing Tag at the end of the fade makes later passes skip this item, so it keeps
 			' its final colour until the tag is read again.
-			If remaining = 91 Then lvi.Tag = Nothing
+			If age = 91 Then lvi.Tag = Nothing
 
 		Next
 
