@@ -5,7 +5,7 @@ Imports NorthernApex.RFID.EPCglobal.TDS
 Imports NorthernApex.RFID.ThingMagic.C1G2
 
 ''' <summary>
-''' The reader controller's jobs run against the stand-in reader, one reader (and field file) a test.
+''' The reader controller's operations run against the stand-in reader, one reader (and field file) a test.
 ''' </summary>
 Public Class ReaderTests
 
